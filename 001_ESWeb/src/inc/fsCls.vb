@@ -1,0 +1,262 @@
+Option Strict On
+
+Imports System
+Imports Microsoft.VisualBasic
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.Page
+Imports System.Web.UI.WebControls
+Imports System.Web.HttpContext
+Imports System.Data.SqlClient
+Imports System.Data.SqlTypes
+Imports System.Xml
+Imports ESSvr
+
+Namespace inc
+Public Class fsCls
+    '插入行、列------
+    Public Shared Function InsertRC(ByVal N As Integer, ByVal Sheet As Integer, ByVal tId As String, ByRef oBXML As XmlDocument, ByRef oBRoot As XmlElement, ByRef oFXML As XmlDocument, ByRef oFRoot As XmlElement, ByVal RCMark As String, ByRef sXML As String, ByRef sFsXML As String) As Boolean
+        Dim i As Integer
+        Dim iPos As Integer
+        Dim j As Integer
+        Dim ili As Integer
+        Dim Ic1 As Integer
+        Dim Ic2 As Integer
+        Dim aNode As XmlNode
+        Dim aNodeList As XmlNodeList
+        Dim bNode As XmlNode
+        Dim mNode As XmlNode
+        Dim Attr As XmlAttribute
+        Dim Attr1 As XmlAttribute
+        Dim NewNode As XmlElement
+        Dim rNodeList As XmlNodeList
+        Dim rNode As XmlNode
+        Dim strAttr As String
+        Dim sTemp As String
+        Dim strCon As String
+        Dim strCon1 As String
+        Dim formula As String
+        Dim textRan As String
+        Dim textRan1 As String
+        Dim strFormula As String
+        Dim sExpend As String
+        Dim isExpand As Boolean
+        Dim strAttr1, strAttr2, textRan2, rnType, strAttr3, strAttr4, strAttr5 As String
+        Dim MisFun As ESSvr.MiseFuncsClass
+        If RCMark = "R" Then
+
+            strAttr3 = "@r1"
+            strAttr5 = "@rn"
+            strAttr4 = "@r2"
+            strAttr = "r1"
+            strAttr2 = "rn"
+            strAttr1 = "r2"
+            textRan = "rtext1"
+            textRan1 = "rtext2"
+            sExpend = "rExpand"
+            rnType = "1"
+        ElseIf RCMark = "C" Then
+
+            strAttr3 = "@c1"
+            strAttr5 = "@cn"
+            strAttr4 = "@cr2"
+            strAttr = "c1"
+            strAttr2 = "cn"
+            strAttr1 = "c2"
+            textRan = "ctext1"
+            textRan1 = "ctext2"
+            sExpend = "cExpand"
+            rnType = "2"
+        End If
+
+        If oBXML Is Nothing Then
+            Return (False)
+        End If
+        '1)取出所有空白行/列放入一个NodeList
+        NewNode = oBXML.CreateElement("cells")
+
+        ' Step 1 copies every cell of table tId that starts at N - 1, moves the copy to N and
+        ' clears its text.
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (CInt(Sheet) + 1).ToString & "' and ../@id='" & tId & "' and " & strAttr3 & "='" & (N - 1) & "']")
+        For Each aNode In aNodeList
+            bNode = aNode.Clone
+            bNode.Attributes(strAttr).Value = CStr((CInt(bNode.Attributes(strAttr).Value) + 1))
+            bNode.SelectSingleNode("text").InnerText = ""
+            NewNode.AppendChild(bNode)
+
+        Next
+
+        '2)修改格子所处的行与列序号和跨行/列数
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (CInt(Sheet) + 1).ToString & "' and (" & strAttr3 & " >= '" & N.ToString & "' or (" & strAttr3 & "+" & strAttr5 & " >= '" & (N - 1) & "' and " & strAttr5 & ">1))]")
+        For Each aNode In aNodeList
+            Ic1 = CInt(aNode.Attributes(strAttr).Value)
+            If Not aNode.Attributes(strAttr2) Is Nothing Then
+                Ic2 = CInt(aNode.Attributes(strAttr2).Value)
+            Else
+
+                Ic2 = 1
+            End If
+
+            If Ic1 >= N Then
+                aNode.Attributes(strAttr).Value = CStr(Ic1 + 1)
+
+            End If
+            ' The span is recomputed from the old end, for example r1=3, rn=2, N=4: the start
+            ' stays 3 and the span becomes 3+2+1-3 = 3. For r1=5, rn=1 the start moves to 6 and
+            ' the span stays 1.
+            If (Ic1 + Ic2) >= N - 1 Then
+                ili = Ic1 + Ic2 + 1 - CInt(aNode.Attributes(strAttr).Value)
+                If ili > 1 Then
+                    If Not (aNode.Attributes(strAttr2)) Is Nothing Then
+                        aNode.Attributes(strAttr2).Value = CStr(ili)
+                    Else
+                        Attr = oBXML.CreateAttribute("tabName")
+                        Attr.Value = CStr(ili)
+                        aNode.Attributes.Append(Attr)
+                    End If
+                End If
+            End If
+        Next
+        aNodeList = oBRoot.SelectNodes("sheet/table[../@index='" & (CInt(Sheet) + 1).ToString & "' and (" & strAttr3 & " >= '" & N.ToString & "' or (" & strAttr3 & "+" & strAttr5 & " >= '" & (N - 1) & "' and " & strAttr5 & ">=1))]")
+        For Each aNode In aNodeList
+            Ic1 = CInt(aNode.Attributes(strAttr).Value)
+            Ic2 = CInt(aNode.Attributes(strAttr2).Value)
+            If Ic1 >= N Then
+                aNode.Attributes(strAttr).Value = CStr(Ic1 + 1)
+            End If
+            If (Ic1 + Ic2) >= N - 1 Then
+                aNode.Attributes(strAttr2).Value = CStr(Ic1 + Ic2 + 1 - CInt(aNode.Attributes(strAttr).Value))
+
+            End If
+        Next
+        '3)增加行列内容(尺寸同第二步)
+        '如果恰恰是一个合并单元InsRange方法会调用mnuInsRange_Click，不会再重复插入行/列
+        aNodeList = oBRoot.SelectNodes("sheet[@index='" & (CInt(Sheet) + 1).ToString & "']")
+        For Each aNode In aNodeList
+            aNode.Attributes(strAttr2).Value = CStr(CInt(aNode.Attributes(strAttr2).Value) + 1)
+        Next
+        sTemp = "sheet/table[" & strAttr3 & "<='" & N.ToString & "' and (" & strAttr3 & "+" & strAttr5 & ")>='" & N.ToString & "' and @type='" & rnType & "']"
+        ' Takes the first table of the matching type whose range covers N. The new cells are
+        ' placed in it.
+        mNode = oBRoot.SelectSingleNode(sTemp)
+
+        ' AppendChild moves the node out of NewNode, so Item(0) is always the next one. The loop
+        ' bound is read once, before the first pass.
+        For i = 0 To NewNode.ChildNodes.Count - 1
+
+            If Not (NewNode.ChildNodes.Item(0) Is Nothing) Then
+                mNode.AppendChild(NewNode.ChildNodes.Item(0))
+            End If
+
+        Next
+
+
+        '4）修改公式（例如：第一步发现插入前为A1公式定义在A10。如果修改后公式为B1： A20那么现在要：A9=@r1+1,A19=@r2+1）
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (CInt(Sheet) + 1).ToString & "' and ./formula!='']")
+        For Each aNode In aNodeList
+            iPos = CInt(aNode.ParentNode.ParentNode.Attributes("index").Value) - 1
+            strCon = "," & Mid(aNode.SelectSingleNode("formula").InnerText, 2) & ","
+            ' This is the formula cell's index after the shift in step 2.
+            i = CInt(aNode.Attributes(strAttr).Value)
+            rNodeList = oFRoot.SelectNodes("formula/areas/area[../../@resultSheet='" & CStr(iPos) & "' and ../../@resultCell='" & aNode.Attributes("id").Value & "' and @sheet='" & Sheet.ToString & "']")
+            For Each rNode In rNodeList
+                formula = rNode.InnerText
+                j = CInt(rNode.Attributes(strAttr).Value)
+                textRan2 = rNode.Attributes(textRan).Value
+                isExpand = CBool(IIf(CDbl(rNode.Attributes(sExpend).Value) = 1, True, False))
+                strCon1 = formula
+
+                If j >= N Then
+                    j = j + 1
+                End If
+
+                If textRan2 = RCMark Then
+                    strFormula = RCMark
+                ElseIf Mid(textRan2, 2, 1) = "[" Then
+                    If i = N Then
+                        strFormula = textRan2
+                    Else
+
+                        ' A relative reference becomes the new offset, for example cell 7 with
+                        ' R[-2] (target 5) and N=6: the cell moves to 8, so the result is R[-3].
+                        ' An offset of 0 becomes the bare RCMark.
+                        strFormula = CStr(IIf((j - i) = 0, RCMark, RCMark + "[" + (j - i).ToString + "]"))
+                    End If
+
+                Else
+
+                    strFormula = RCMark & CStr(j)
+                End If
+
+
+                If strFormula <> textRan2 Then
+
+                    strCon1 = Replace(formula, textRan2, strFormula)
+                End If
+
+
+                j = CInt(rNode.Attributes(strAttr1).Value)
+                textRan2 = rNode.Attributes(textRan1).Value
+
+                ' Empty end text means the area is a single reference with no range end.
+                If textRan2 <> "" Then
+                    ' With expand set, a range ending exactly at N - 1 also grows over the new row
+                    ' or column.
+                    If j >= N Or ((isExpand) And (j = N - 1)) Then
+                        j = j + 1
+                    End If
+
+                    If textRan2 = RCMark Then
+                        strFormula = RCMark
+                    ElseIf Mid(textRan2, 2, 1) = "[" Then
+                        If i = N Then
+                            strFormula = textRan2
+                        Else
+                            strFormula = CStr(IIf((j - i) = 0, RCMark, RCMark + "[" + (j - i).ToString + "]"))
+                        End If
+                    Else
+
+                        strFormula = RCMark & CStr(j)
+                    End If
+
+                    If strFormula <> textRan2 Then
+                        strCon1 = strCon1.Replace(textRan2, strFormula)
+                    End If
+
+                End If
+
+
+                If formula <> strCon1 Then
+                    strCon = Replace(strCon, formula, strCon1)
+                End If
+            Next
+
+
+            strCon = "=" & Mid(strCon, 2, Len(strCon) - 2)
+
+            aNode.SelectSingleNode("formula").InnerText = strCon
+        Next
+
+        '5)对应的param改名加后缀A
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (CInt(Sheet) + 1).ToString & "' and " & strAttr3 & " = '" & N.ToString & "']")
+        For Each aNode In aNodeList
+            Attr1 = aNode.Attributes("id")
+            Attr1.Value = Attr1.Value & "A"
+        Next
+        sXML = oBRoot.OuterXml
+
+        'Re-Cal !!!
+        MisFun = New ESSvr.MiseFuncsClass
+        If MisFun.getFs(sXML, "", sFsXML) = False Then
+        End If
+
+        ' The only False return is when oBXML is Nothing.
+        Return (True)
+
+    End Function
+    Public Sub New()
+
+    End Sub
+
+End Class
+End Namespace

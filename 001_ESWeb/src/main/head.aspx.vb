@@ -1,0 +1,38 @@
+Namespace main
+    Public Class head
+        Inherits System.Web.UI.Page
+        Public mRm As Resources.ResourceManager
+        Public mName As String
+
+        <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+        End Sub
+
+        Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+            'CODEGEN: This method call is required by the Web Form Designer
+            'Do not modify it using the code editor.
+            InitializeComponent()       'to avoid NO CODE BEHIND 不注释可能出错
+
+            '取得语言资源
+            mRm = Application("RM")
+            mName = System.Threading.Thread.CurrentThread.CurrentUICulture.Name.ToLower
+            If mRm Is Nothing Then
+                errWindow.errDebug(Me, "-32", "Localized resources were not available.<p>Please contact the administrator.", True)
+            End If
+        End Sub
+
+        Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+            If Not mRm Is Nothing Then
+                'triggers databind
+                Page.DataBind()
+            End If
+        End Sub
+
+        Private Sub btnLeave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLeave.Click
+            Dim MySession As New ESSa.Sessions
+            MySession.Connect(CStr(Session.Item("serverName")), "")
+            MySession.Terminate(CStr(Session.Item("connId")))
+
+        End Sub
+    End Class
+End Namespace
