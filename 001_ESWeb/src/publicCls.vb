@@ -529,7 +529,7 @@ Public Class publicCls
     Public Shared Sub setPanelDisabled(ByRef pal As Panel)
         '将Panel内的所有tag设置成不可用
         Dim tlist As String
-        tlist = "|dropdownlist|textbox|RadioButton|HtmlInputText|"
+        tlist = "|dropdownlist|textbox|radiobutton|HtmlInputText|"
         Dim c As Object
         Dim s As String
         ' Type names are lowercased and bounded by "|", so only exact whole names match. Only
