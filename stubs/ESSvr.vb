@@ -169,7 +169,78 @@ Namespace ESSvr
         ''' template's formula XML. It always sets fsXml.
         ''' </summary>
         Public Function getFs(ByVal bookXml As String, ByVal flag As String, ByRef fsXml As String) As Boolean
-            Throw New NotImplementedException("getFs")
+            Dim book As New XmlDocument, out As New XmlDocument
+            Dim root As XmlElement = out.AppendChild(out.CreateElement("formula"))
+            fsXml = root.OuterXml
+            Try
+                book.LoadXml(bookXml)
+            Catch ex As XmlException
+                Return False
+            End Try
+            Dim s As Integer = 0
+            For Each sh As XmlElement In book.DocumentElement.SelectNodes("sheet")
+                For Each c As XmlElement In sh.SelectNodes("table/cell[formula!='']")
+                    Dim fe As XmlElement = c.SelectSingleNode("formula")
+                    Dim f As XmlElement = root.AppendChild(out.CreateElement("formula"))
+                    f.SetAttribute("type", If(fe.GetAttribute("type") = "", "0", fe.GetAttribute("type")))
+                    f.SetAttribute("resultSheet", CStr(s))
+                    f.SetAttribute("resultCell", c.GetAttribute("id"))
+                    f.SetAttribute("action", If(fe.GetAttribute("action") = "", "0", fe.GetAttribute("action")))
+                    Dim tx As XmlElement = f.AppendChild(out.CreateElement("text"))
+                    Dim paras As XmlElement = f.AppendChild(out.CreateElement("paras"))
+                    Dim areas As XmlElement = f.AppendChild(out.CreateElement("areas"))
+                    Dim r As Integer = CInt(c.GetAttribute("r1")), k As Integer = CInt(c.GetAttribute("c1"))
+                    Dim sheetNo As Integer = s
+                    ' R1C1 references: R5C2 absolute, R[-1]C relative, R4C2:R6C2 a range (its cells added up).
+                    tx.InnerText = Text.RegularExpressions.Regex.Replace( _
+                        Text.RegularExpressions.Regex.Replace(Mid(fe.InnerText, 2), "SUM\(", "(", Text.RegularExpressions.RegexOptions.IgnoreCase), _
+                        "R(\[-?\d+\]|\d+)?C(\[-?\d+\]|\d+)?(:R(\[-?\d+\]|\d+)?C(\[-?\d+\]|\d+)?)?", _
+                        Function(m As Text.RegularExpressions.Match) Area(sh, sheetNo, r, k, m, paras, areas))
+                Next
+                s += 1
+            Next
+            fsXml = root.OuterXml
+            Return True
+        End Function
+
+        Private Shared Function Pos(ByVal spec As String, ByVal base As Integer) As Integer
+            If spec = "" Then Return base
+            If spec.StartsWith("[") Then Return base + CInt(spec.Trim("["c, "]"c))
+            Return CInt(spec)
+        End Function
+
+        ''' <summary>Adds the area of one reference and the paras of its cells; gives the text that stands for it.</summary>
+        Private Shared Function Area(ByVal sh As XmlElement, ByVal s As Integer, ByVal r As Integer, ByVal k As Integer, ByVal m As Text.RegularExpressions.Match, ByVal paras As XmlElement, ByVal areas As XmlElement) As String
+            Dim g As Text.RegularExpressions.GroupCollection = m.Groups
+            Dim range As Boolean = g(3).Success
+            Dim r1 As Integer = Pos(g(1).Value, r), c1 As Integer = Pos(g(2).Value, k)
+            Dim r2 As Integer = If(range, Pos(g(4).Value, r), r1), c2 As Integer = If(range, Pos(g(5).Value, k), c1)
+            Dim a As XmlElement = areas.AppendChild(areas.OwnerDocument.CreateElement("area"))
+            a.SetAttribute("sheet", CStr(s))
+            a.SetAttribute("r1", CStr(r1)) : a.SetAttribute("r2", CStr(r2))
+            a.SetAttribute("c1", CStr(c1)) : a.SetAttribute("c2", CStr(c2))
+            a.SetAttribute("rtext1", "R" & g(1).Value) : a.SetAttribute("rtext2", If(range, "R" & g(4).Value, ""))
+            a.SetAttribute("ctext1", "C" & g(2).Value) : a.SetAttribute("ctext2", If(range, "C" & g(5).Value, ""))
+            ' A range that ends on the last row (column) of an expanding table grows with it.
+            a.SetAttribute("rExpand", If(range AndAlso sh.SelectSingleNode("table[@type='1' and @r1<=" & r1 & " and @r1 + @rn - 1 = " & r2 & "]") IsNot Nothing, "1", "0"))
+            a.SetAttribute("cExpand", If(range AndAlso sh.SelectSingleNode("table[@type='2' and @c1<=" & c1 & " and @c1 + @cn - 1 = " & c2 & "]") IsNot Nothing, "1", "0"))
+            a.InnerText = m.Value
+            Dim cells As New List(Of XmlElement)
+            For Each c As XmlElement In sh.SelectNodes("table/cell[@r1>=" & r1 & " and @r1<=" & r2 & " and @c1>=" & c1 & " and @c1<=" & c2 & "]")
+                cells.Add(c)
+            Next
+            cells.Sort(Function(x, y) If(CInt(x.GetAttribute("r1")) <> CInt(y.GetAttribute("r1")), CInt(x.GetAttribute("r1")) - CInt(y.GetAttribute("r1")), CInt(x.GetAttribute("c1")) - CInt(y.GetAttribute("c1"))))
+            Dim parts As New List(Of String)
+            For Each c As XmlElement In cells
+                If paras.SelectSingleNode("para[@cell='" & c.GetAttribute("id") & "']") Is Nothing Then
+                    Dim p As XmlElement = paras.AppendChild(paras.OwnerDocument.CreateElement("para"))
+                    p.SetAttribute("sheet", CStr(s))
+                    p.SetAttribute("cell", c.GetAttribute("id"))
+                End If
+                parts.Add("{" & s & "!" & c.GetAttribute("id") & "}")
+            Next
+            If parts.Count = 0 Then Return "0"
+            Return String.Join("+", parts.ToArray())
         End Function
     End Class
 
