@@ -65,7 +65,7 @@ Namespace main
                     iUser = iUser + 1
                     oMenu(0, iUser) = mRm.GetString("00001") '我的任务
                     oMenu(1, iUser) = mRm.GetString("00002") ' 已完成的任务
-                    oMenu(2, iUser) = "javascript:window.parent.main.location.href='../Appfunc/havedone.aspx';"
+                    oMenu(2, iUser) = "javascript:window.parent.main.location.href='../Appfunc/haveDone.aspx';"
                     iUser = iUser + 1
                     For Each o_Template In DirectCast(objTemplates, ESSvr.Templates)
                         oMenu(0, iUser) = mRm.GetString("00003") ' 我的单证" 暂时先用我的任务

@@ -236,7 +236,7 @@ Public Class todolist
 
                 objRowData = dtGridData.NewRow
                 '##########
-                objRowData("para") = "wiId=" + objListRow.Attributes.Item("id").Value + "&rcId=" + objListRow.Attributes.Item("rcId").Value + "&wiNo=" + objListRow.Attributes.Item("no").Value + "&repref=" + objListRow.Attributes.Item("rtId").Value + "&aepUrl=" + aepUrl
+                objRowData("para") = "wiId=" + objListRow.Attributes("id").Value + "&rcId=" + objListRow.Attributes("rcId").Value + "&wiNo=" + objListRow.Attributes("no").Value + "&repref=" + objListRow.Attributes("rtId").Value + "&aepUrl=" + aepUrl
 
                 intLen = objListRow.ChildNodes.Count        'length of xmlNode
                 For intCol = 0 To intLen - 1
