@@ -7,7 +7,7 @@ cd "$(dirname "$0")"
 root=$(pwd)
 "$root/stop-web.sh" >/dev/null 2>&1 || true
 dotnet build 001_ESWeb/src/ESWeb.vbproj -nologo -v q
-rm -rf site run
+rm -rf site run/data run/www
 mkdir -p site/bin run/data run/www
 (cd 001_ESWeb/src && find . \( -path ./bin -o -path ./obj \) -prune -o -type f \
   \( -name '*.aspx' -o -name '*.asax' -o -name web.config -o -path './images/*' \) -print |
