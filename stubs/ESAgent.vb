@@ -8,12 +8,6 @@ Namespace ESAgent
     Partial Public Class repAgent
         Inherits StoreClient
 
-        Public ReadOnly Property errNumber() As Integer
-            Get
-                Return ErrNumber
-            End Get
-        End Property
-
         ''' <summary>
         ''' The user's waiting work items: &lt;workitems&gt;&lt;wi id rcId no rtId&gt; with taskName, sendBy,
         ''' sendTime, deadline and description elements.
@@ -69,12 +63,6 @@ Namespace ESAgent
     ''' <summary>The report manager: takes a completed work item back (undo) or reopens it (redo).</summary>
     Partial Public Class repMgr
         Inherits StoreClient
-
-        Public ReadOnly Property errNumber() As Integer
-            Get
-                Return ErrNumber
-            End Get
-        End Property
     End Class
 
 End Namespace

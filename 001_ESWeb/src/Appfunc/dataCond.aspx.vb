@@ -316,7 +316,7 @@ Namespace Appfunc
 
         Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
             ' Edits on the page are not saved, so DataCond keeps its previous value.
-            Response.Redirect("dataQuery.aspx?ifHasCond=0")
+            Response.Redirect("dataQuery.aspx?ifHasCond=1")
         End Sub
     End Class
 End Namespace

@@ -186,7 +186,7 @@ Public Class rptCond
     Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
         ' Session("RptCond") is left as it is, so the old conditions are still there on the next
         ' visit.
-        Response.Redirect("rptQuery.aspx?ifHasCond=0")
+        Response.Redirect("rptQuery.aspx?ifHasCond=1")
     End Sub
 End Class
 End Namespace

@@ -270,7 +270,7 @@ Public Class rptQuery
 
                 With dbGrid
                     .Columns(0).HeaderText = mRm.GetString("00109")
-                    .Columns(1).HeaderText = mRm.GetString("00087")
+                    .Columns(1).HeaderText = mRm.GetString("00086")
                     .Columns(2).HeaderText = mRm.GetString("00110")
                     .Columns(3).HeaderText = mRm.GetString("00111")
                     .Columns(4).HeaderText = mRm.GetString("00103")
@@ -280,7 +280,7 @@ Public Class rptQuery
                     ' Column 0 must be a HyperLinkColumn and column 1 a ButtonColumn, or these
                     ' casts throw.
                     CType(.Columns(0), System.Web.UI.WebControls.HyperLinkColumn).Text = mRm.GetString("00109")
-                    CType(.Columns(1), System.Web.UI.WebControls.ButtonColumn).Text = mRm.GetString("00087")
+                    CType(.Columns(1), System.Web.UI.WebControls.ButtonColumn).Text = mRm.GetString("00086")
 
                     .HeaderStyle.BackColor = System.Drawing.Color.FromName(Application("thBgColor"))
 
