@@ -46,7 +46,21 @@ Namespace ESWorkFlow
         ''' none after the last step, or "" with the error set.
         ''' </summary>
         Public Function getNextTask(ByVal wiId As Object) As String
-            Throw New NotImplementedException("getNextTask")
+            Dim doc As XmlDocument = Db()
+            If doc Is Nothing Then Return ""
+            Dim e As XmlElement = doc.SelectSingleNode("/db/workitems/wi[@id='" & Val(wiId) & "']")
+            If e Is Nothing Then Fail(50, "Work item " & CStr(wiId) & " does not exist.") : Return ""
+            Dim out As New XmlDocument
+            out.AppendChild(out.CreateElement("tasks"))
+            Dim nx As XmlElement = doc.SelectSingleNode("/db/templates/template[@id='" & e.GetAttribute("rtId") & "']/steps/step[number(@no)>" & Val(e.GetAttribute("no")) & "]")
+            If nx IsNot Nothing Then
+                For Each s As XmlElement In nx.ParentNode.SelectNodes("step[@no='" & nx.GetAttribute("no") & "']")
+                    Dim t As XmlElement = out.CreateElement("task")
+                    t.SetAttribute("name", s.GetAttribute("name"))
+                    out.DocumentElement.AppendChild(t)
+                Next
+            End If
+            Return out.OuterXml
         End Function
     End Class
 

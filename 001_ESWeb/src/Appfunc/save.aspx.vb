@@ -412,6 +412,7 @@ Public Class save
         txtUserName.Text = oRepCase.filler
 
         Dim i, c As Integer
+        moDepts.GetAll()
         c = moDepts.Count()
         For i = 1 To c
             ' If no department name matches, the selection made by cboBandList from the session
@@ -782,7 +783,7 @@ Public Class save
                 Str = Str & "window.location.href=""../main/todolist.aspx""" & vbCrLf
                 Str = Str & "end if" & vbCrLf
             End If
-            errWindow.innerScript(Me, Str, , "showMsgClientScript")
+            errWindow.innerScript(Me, Str, "vbscript", "showMsgClientScript")
         End If
 
     End Sub
