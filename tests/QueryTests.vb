@@ -13,14 +13,6 @@ Public Class QueryTests
         WebTestHelper.ResetData()
     End Sub
 
-    Private Shared Function Values(ByVal ParamArray kv() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To kv.Length - 1 Step 2
-            d(kv(i)) = kv(i + 1)
-        Next
-        Return d
-    End Function
-
     ''' <summary>Signs in and opens the query frame of template 1.</summary>
     Private Shared Function Open(Optional ByVal user As String = "zhang", Optional ByVal pwd As String = "zhang123") As WebTestHelper
         Dim w As New WebTestHelper
@@ -60,11 +52,11 @@ Public Class QueryTests
         Assert.Matches("onclick=""jscript:clkMenu\(2\);""[^>]*>&nbsp;&nbsp;&nbsp;数据查询&nbsp;", html)
         Assert.Matches("onclick=""jscript:clkMenu\(4\);""[^>]*>&nbsp;&nbsp;&nbsp;报表查询&nbsp;", html)
         ' clkMenu puts the tab's number in txtCurMenu before the link posts back.
-        html = w.PostBack("Sheet2", "", Values("txtCurMenu", "4"))
+        html = w.PostBack("Sheet2", "", WebTestHelper.Values("txtCurMenu", "4"))
         Assert.Contains("window.parent.rcmain.location.href=""rptQuery.aspx"";", html)
         w.GetPage("Appfunc/rcFrame.aspx?repref=1")
         Assert.Contains("window.parent.rcmain.location.href=""rptQuery.aspx"";", w.GetPage("Appfunc/rcHead.aspx"))
-        w.PostBack("Sheet1", "", Values("txtCurMenu", "2"))
+        w.PostBack("Sheet1", "", WebTestHelper.Values("txtCurMenu", "2"))
         Assert.Contains("window.parent.rcmain.location.href=""dataQuery.aspx"";", w.GetPage("Appfunc/rcHead.aspx"))
     End Sub
 
@@ -119,7 +111,7 @@ Public Class QueryTests
                 New String() {"3", "between", "2026-10-01", "2026-11-10", "上海 3000,南京 650"}, New String() {"5", "like", "%C", "", "南京 650,北京 1400"}}
             w.GetPage("Appfunc/dataQuery.aspx")
             w.PostBack("btnGotoCond")
-            html = w.PostBack("btnQry", "", Values("chkfldName_" & c(0), "on", "cboop_" & c(0), c(1), "txtv1_" & c(0), c(2), "txtv2_" & c(0), c(3)))
+            html = w.PostBack("btnQry", "", WebTestHelper.Values("chkfldName_" & c(0), "on", "cboop_" & c(0), c(1), "txtv1_" & c(0), c(2), "txtv2_" & c(0), c(3)))
             Assert.EndsWith("dataQuery.aspx?ifHasCond=1", w.Url)
             Assert.Equal(c(4), String.Join(",", From m As Match In Regex.Matches(Rows(html, "dbGrid1"), "数据录入 (\S+ \d+)|打开 (\S+ \d+)") Select m.Groups(1).Value & m.Groups(2).Value))
         Next
@@ -169,7 +161,7 @@ Public Class QueryTests
                 New String() {"", "2", "-1", "", "", "", "1"}, New String() {"", "", "1", "", "", "", "2"},
                 New String() {"", "", "-1", "2026-11-21", "2026-11-30", "", "1"}, New String() {"", "1", "1", "", "2026-11-19", "南", "1"}}
             w.GetPage("Appfunc/rptCond.aspx")
-            html = w.PostBack("btnQry", "", Values("txtrepName", c(0), "cbofillDept", c(1), "cbofiller", c(2), "txtfillTime1", c(3), "txtfillTime2", c(4), "txtkeywords", c(5)))
+            html = w.PostBack("btnQry", "", WebTestHelper.Values("txtrepName", c(0), "cbofillDept", c(1), "cbofiller", c(2), "txtfillTime1", c(3), "txtfillTime2", c(4), "txtkeywords", c(5)))
             Assert.Equal(c(6), Count(html))
         Next
         Assert.Contains("南京", html)

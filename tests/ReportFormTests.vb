@@ -15,14 +15,6 @@ Public Class ReportFormTests
         w.SignIn("zhang", "zhang123")
     End Sub
 
-    Private Shared Function Vals(ByVal ParamArray kv() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To kv.Length - 1 Step 2
-            d(kv(i)) = kv(i + 1)
-        Next
-        Return d
-    End Function
-
     ''' <summary>The form name of a cell's control or a button of sheet 1's grid (Grid0$ctl04$B4).</summary>
     Private Function N(ByVal id As String) As String
         Dim m As Match = Regex.Match(w.Html, "(Grid0\$ctl\d+\$" & id & ")\b")
@@ -46,7 +38,7 @@ Public Class ReportFormTests
 
     ''' <summary>Types into a cell that posts back on change.</summary>
     Private Sub Type(ByVal id As String, ByVal value As String)
-        w.PostBack(N(id), "", Vals(N(id), value))
+        w.PostBack(N(id), "", WebTestHelper.Values(N(id), value))
     End Sub
 
     Private Shared Function Wi(ByVal id As Integer) As String
@@ -129,7 +121,7 @@ Public Class ReportFormTests
         Type("B5A", "7")
         Assert.Equal("8", V("B6"))
         Assert.Contains("sSpec= isNeg(theDoc.all(""" & Cid("B5A") & """).value)", w.Html)
-        w.PostBack(N("btnR2_4"), "", Vals(N("A4"), "p"))
+        w.PostBack(N("btnR2_4"), "", WebTestHelper.Values(N("A4"), "p"))
         Assert.Equal("", V("A4"))
         Assert.Equal("", V("B4"))
         Assert.Equal("7", V("B6"))
@@ -149,13 +141,13 @@ Public Class ReportFormTests
     <Fact>
     Public Sub SaveChecksValuesThenHandsThemToSavePage()
         w.GetPage("Appfunc/main.aspx?repref=1&rcId=1")
-        w.PostBack("btnSave", "", Vals(N("D6"), "abc", N("D1"), "x"))
+        w.PostBack("btnSave", "", WebTestHelper.Values(N("D6"), "abc", N("D1"), "x"))
         Assert.Contains("/Appfunc/main.aspx", w.Url)
         Assert.Matches("<span id=""lblErrDesc""[^>]*>工作表 \[销售\] 中有错误的数据", w.Html)
         Assert.Matches("name=""Grid0\$ctl\d+\$D6""[^>]*/><span style=""color:Red;"">\*</span>", w.Html)
         Assert.Matches("name=""Grid0\$ctl\d+\$D1""[^>]*/><span style=""color:Red;"">\*\*</span>", w.Html)
 
-        w.PostBack("btnSave", "", Vals(N("D6"), "12,345.5", N("D1"), "2026-11-15"))
+        w.PostBack("btnSave", "", WebTestHelper.Values(N("D6"), "12,345.5", N("D1"), "2026-11-15"))
         Assert.Contains("/Appfunc/save.aspx?repref=1&wiId=&wiNo=&rcId=1", w.Url)
         w.PostBack("btnSave")
         Dim book As XmlNode = WebTestHelper.Store().SelectSingleNode("/db/cases/case[@id='1']/book")
@@ -170,7 +162,7 @@ Public Class ReportFormTests
         w.GetPage("Appfunc/main.aspx?repref=1&rcId=1")
         Assert.Contains("<caption>产品数量 (Bar)</caption><tr><td>产品A</td><td><div style=""background-color:#6A8CCB;height:12px;width:100px""></div></td><td>10</td></tr>" & _
             "<tr><td>产品B</td><td><div style=""background-color:#6A8CCB;height:12px;width:200px""></div></td><td>20</td></tr>", w.Html)
-        w.PostBack("cboChartType", "", Vals("cboChartType", "Pie"))
+        w.PostBack("cboChartType", "", WebTestHelper.Values("cboChartType", "Pie"))
         Assert.Contains("<caption>产品数量 (Pie)</caption>", w.Html)
         w.PostBack("btnAppFormula")
         Assert.Contains("<option selected=""selected"" value=""Pie"">", w.Html)

@@ -13,18 +13,10 @@ Public Class SaveTests
         WebTestHelper.ResetData()
     End Sub
 
-    Private Shared Function Values(ByVal ParamArray kv() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To kv.Length - 1 Step 2
-            d(kv(i)) = kv(i + 1)
-        Next
-        Return d
-    End Function
-
     ''' <summary>Opens main.aspx with that query, types the values there and goes on by Save.</summary>
     Private Function ToSave(ByVal q As String, ByVal ParamArray kv() As String) As String
         b.GetPage("Appfunc/main.aspx?" & q)
-        Return b.PostBack("btnSave", "", Values(kv))
+        Return b.PostBack("btnSave", "", WebTestHelper.Values(kv))
     End Function
 
     Private Function Input(ByVal name As String) As String
@@ -69,7 +61,7 @@ Public Class SaveTests
                 Assert.Matches("(?s)地区.*销售额.*填报日期", html)
                 Assert.DoesNotContain("产品", html)
             End If
-            html = b.PostBack("btnSave", "", Values("grpIndex", "optIndex" & t, "txtIndex", "华东一区"))
+            html = b.PostBack("btnSave", "", WebTestHelper.Values("grpIndex", "optIndex" & t, "txtIndex", "华东一区"))
             Assert.Contains("MsgBox space(5) & ""保存成功""", html)
             Dim c As XmlElement = Node("/db/cases/case[last()]")
             Assert.Equal({"1", "1", "yy=" & y & ",mm=" & m, period, CStr(t)}, {c.GetAttribute("fillerId"), c.GetAttribute("deptId"), c.GetAttribute("timeInfo"), c.GetAttribute("timeDesc"), c.GetAttribute("indexType")})
@@ -92,7 +84,7 @@ Public Class SaveTests
         ToSave("repref=1&rcId=2")
         Assert.Contains("disabled", Input("txtTimeDesc"))
         Assert.Equal("", Input("txtYy2"))
-        b.PostBack("btnSave", "", Values("cboDept", "销售部", "grpIndex", "optIndex1", "txtIndex", "南京二"))
+        b.PostBack("btnSave", "", WebTestHelper.Values("cboDept", "销售部", "grpIndex", "optIndex1", "txtIndex", "南京二"))
         Dim c As XmlElement = Node("/db/cases/case[@id='2']")
         Assert.Equal({"2", "南京二", "yy=2026,mm=10", "2026-10-01 0:0:0"}, {c.GetAttribute("deptId"), c.GetAttribute("index"), c.GetAttribute("timeInfo"), c.GetAttribute("startTime")})
         Assert.NotEqual("2026-10-25 09:30:00", c.GetAttribute("fillTime"))
@@ -104,7 +96,7 @@ Public Class SaveTests
         b.SignIn("zhang", "zhang123")
         Dim html As String = ToSave("wiId=1&rcId=1&wiNo=0&repref=1")
         Assert.Matches("(?s)id=""GridUser"".*>审核</span>.*<option value=""2"">wang</option>", html)
-        b.PostBack("btnSave", "", Values("GridUser$ctl01$cboUser", "2"))
+        b.PostBack("btnSave", "", WebTestHelper.Values("GridUser$ctl01$cboUser", "2"))
         Assert.DoesNotContain("wiId=1&amp;", b.GetPage("main/todolist.aspx"))
         Assert.Contains("五月销售报表", b.GetPage("Appfunc/haveDone.aspx"))
         Dim w As XmlElement = Node("/db/workitems/wi[@rcId='1' and @no='1']")

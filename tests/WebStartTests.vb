@@ -10,14 +10,6 @@ Public Class WebStartTests
         WebTestHelper.ResetData()
     End Sub
 
-    Private Shared Function Values(ByVal ParamArray kv() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To kv.Length - 1 Step 2
-            d(kv(i)) = kv(i + 1)
-        Next
-        Return d
-    End Function
-
     Private Shared Function Sessions() As Integer
         Return WebTestHelper.Store("server").SelectNodes("/server/sessions/session").Count
     End Function
@@ -124,7 +116,7 @@ Public Class WebStartTests
         For Each s As String() In steps
             Dim html As String
             If s(0) = "btnGo" Then
-                html = w.Post(Values("txtCurPage", s(1)), "btnGo")
+                html = w.Post(WebTestHelper.Values("txtCurPage", s(1)), "btnGo")
             Else
                 html = w.PostBack(s(0))
             End If
@@ -138,11 +130,11 @@ Public Class WebStartTests
         Dim w As New WebTestHelper
         w.SignIn("zhang", "zhang123")
         w.GetPage("sa/chgPwd.aspx")
-        Dim html As String = w.Post(Values("txtOldPwd", "zhang123", "txtNewPwd", "n1", "txtNewPwd1", "n2"), "btnOk")
+        Dim html As String = w.Post(WebTestHelper.Values("txtOldPwd", "zhang123", "txtNewPwd", "n1", "txtNewPwd1", "n2"), "btnOk")
         Assert.Contains("两次输入的新密码不一致", html)
-        html = w.Post(Values("txtOldPwd", "bad", "txtNewPwd", "n1", "txtNewPwd1", "n1"), "btnOk")
+        html = w.Post(WebTestHelper.Values("txtOldPwd", "bad", "txtNewPwd", "n1", "txtNewPwd1", "n1"), "btnOk")
         Assert.Contains("The old password is wrong.", html)
-        html = w.Post(Values("txtOldPwd", "zhang123", "txtNewPwd", "n1", "txtNewPwd1", "n1"), "btnOk")
+        html = w.Post(WebTestHelper.Values("txtOldPwd", "zhang123", "txtNewPwd", "n1", "txtNewPwd1", "n1"), "btnOk")
         Assert.Contains("密码修改成功", html)
         Dim w2 As New WebTestHelper
         w2.SignIn("zhang", "n1")

@@ -42,6 +42,15 @@ Public Class WebTestHelper
         Return doc
     End Function
 
+    ''' <summary>Form values from name, value pairs.</summary>
+    Public Shared Function Values(ByVal ParamArray kv() As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i As Integer = 0 To kv.Length - 1 Step 2
+            d(kv(i)) = kv(i + 1)
+        Next
+        Return d
+    End Function
+
     ''' <summary>GETs a path under the site (or an absolute URL) and keeps the page.</summary>
     Public Function GetPage(ByVal pathOrUrl As String) As String
         Return Send(Resolve(pathOrUrl), Nothing)
@@ -95,9 +104,7 @@ Public Class WebTestHelper
             Dim opts As MatchCollection = Regex.Matches(m.Groups(1).Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
             Dim chosen As String = Nothing
             For Each o As Match In opts
-                If chosen Is Nothing OrElse Regex.IsMatch(o.Value, "\bselected\b", RegexOptions.IgnoreCase) Then
-                    If chosen Is Nothing OrElse Regex.IsMatch(o.Value, "\bselected\b", RegexOptions.IgnoreCase) Then chosen = Attr(o.Value, "value")
-                End If
+                If chosen Is Nothing OrElse Regex.IsMatch(o.Value, "\bselected\b", RegexOptions.IgnoreCase) Then chosen = Attr(o.Value, "value")
             Next
             If chosen IsNot Nothing Then fields(name) = chosen
         Next
