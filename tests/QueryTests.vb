@@ -131,11 +131,11 @@ Public Class QueryTests
     Public Sub ReportQueryListsCasesAndDeletesOnlyOwn()
         Dim w As WebTestHelper = Open()
         Dim html As String = w.GetPage("Appfunc/rptQuery.aspx")
-        Assert.Equal("查看 删除 报表说明 时标 填报人 填报部门 填报时间|查看 删除 上海 2026年11月 zhang 财务部 2026-11-20 10:00|查看 删除 南京 2026年10月 zhang 财务部 2026-10-25 09:30", Rows(html, "dbGrid"))
+        Assert.Equal("查看 删除 报表说明 时标 填报人 填报部门 填报时间|查看 删除 上海 [2026]年[11]月 zhang 财务部 2026-11-20 10:00|查看 删除 南京 [2026]年[10]月 zhang 财务部 2026-10-25 09:30", Rows(html, "dbGrid"))
         Assert.Contains("<a href=""main.aspx?repref=1&amp;rcId=1"" target=""_parent"">查看</a>", html)
         Assert.Equal("3", Count(html))
         html = w.PostBack("btnNext")
-        Assert.Equal("查看 北京 2026年11月 wang 销售部 2026-11-21 14:00", Rows(html, "dbGrid").Split("|"c)(1))
+        Assert.Equal("查看 北京 [2026]年[11]月 wang 销售部 2026-11-21 14:00", Rows(html, "dbGrid").Split("|"c)(1))
         ' The link is gone; a posted delete is refused all the same.
         w.PostBack("dbGrid$ctl01$ctl01")
         Assert.True(HasCase("3"))

@@ -86,7 +86,7 @@ Public Class SaveTests
         Assert.Equal("", Input("txtYy2"))
         b.PostBack("btnSave", "", WebTestHelper.Values("cboDept", "销售部", "grpIndex", "optIndex1", "txtIndex", "南京二"))
         Dim c As XmlElement = Node("/db/cases/case[@id='2']")
-        Assert.Equal({"2", "南京二", "yy=2026,mm=10", "2026-10-01 0:0:0"}, {c.GetAttribute("deptId"), c.GetAttribute("index"), c.GetAttribute("timeInfo"), c.GetAttribute("startTime")})
+        Assert.Equal({"2", "南京二", "yy=2026,mm=10", "2026-10-01 00:00:00"}, {c.GetAttribute("deptId"), c.GetAttribute("index"), c.GetAttribute("timeInfo"), c.GetAttribute("startTime")})
         Assert.NotEqual("2026-10-25 09:30:00", c.GetAttribute("fillTime"))
         Assert.Equal(4, WebTestHelper.Store().SelectNodes("/db/cases/case").Count)
     End Sub
