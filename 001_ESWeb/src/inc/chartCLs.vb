@@ -4,7 +4,7 @@ Namespace inc
     ''' <summary>
     ''' Draws the charts of a case inside the panels of their sheets: for each sheet that has charts, a
     ''' drop-down cboChartType of the chart types (its change calls the handler) and, for each chart,
-    ''' its title, its type and one bar a point, as long as the point's value is large.
+    ''' its title, its type and one bar a point, its length after the point's value.
     ''' </summary>
     Public Class chartCLs
         Private Shared ChartTypes() As String = {"Bar", "Line", "Pie", "Area"}
