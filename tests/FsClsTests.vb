@@ -22,4 +22,16 @@ Public Class FsClsTests
         Assert.NotEqual("", sFs)
         Assert.False(fsCls.InsertRC(3, 0, "1", Nothing, Nothing, fs, Nothing, u, sXml, sFs))
     End Sub
+
+    ''' <summary>Inserts row 3 into table 1 of the second sheet; the first sheet's table 1 covers the same rows.</summary>
+    <Fact>
+    Public Sub InsertRCPutsCellsIntoTheClickedTableOfItsSheet()
+        Dim b As New XmlDocument, fs As New XmlDocument
+        Dim sheet As String = "<sheet index='{0}' rn='2' cn='1'><table id='1' type='1' r1='2' rn='1' c1='1' cn='1'><cell id='A2' r1='2' c1='1'><text>s{0}</text></cell></table></sheet>"
+        b.LoadXml("<book>" & String.Format(sheet, 1) & String.Format(sheet, 2) & "</book>")
+        fs.LoadXml("<formula/>")
+        Assert.True(fsCls.InsertRC(3, 1, "1", b, b.DocumentElement, fs, fs.DocumentElement, "R", "", ""))
+        Dim ids = Function(i As Integer) String.Join(",", From a As XmlNode In b.SelectNodes("book/sheet[@index=" & i & "]/table/cell/@id") Select a.Value)
+        Assert.Equal("A2|A2,A2A", ids(1) & "|" & ids(2))
+    End Sub
 End Class

@@ -15,9 +15,9 @@ Public Class ReportFormTests
         w.SignIn("zhang", "zhang123")
     End Sub
 
-    ''' <summary>The form name of a cell's control or a button of sheet 1's grid (Grid0$ctl04$B4).</summary>
+    ''' <summary>The form name of a cell's control or a button of a sheet's grid (Grid0$ctl04$B4).</summary>
     Private Function N(ByVal id As String) As String
-        Dim m As Match = Regex.Match(w.Html, "(Grid0\$ctl\d+\$" & id & ")\b")
+        Dim m As Match = Regex.Match(w.Html, "(Grid\d+\$ctl\d+\$" & id & ")\b")
         Assert.True(m.Success, id & " is not on the page")
         Return m.Groups(1).Value
     End Function
@@ -139,6 +139,24 @@ Public Class ReportFormTests
     End Sub
 
     <Fact>
+    Public Sub PostbackKeepsChosenSheetAndMultiLineText()
+        w.GetPage("Appfunc/main.aspx?repref=1")
+        Dim text As String = "第一行" & vbLf & "第二行"
+        w.PostBack(N("B4"), "", WebTestHelper.Values(N("B4"), "1", N("Y2"), text, "txtCurSheet", "1"))
+        Type("B5", "2")
+        Assert.Matches("<div id=""Panel0""[^>]*DISPLAY: none", w.Html)
+        Assert.Matches("<div id=""Panel1""[^>]*DISPLAY:block", w.Html)
+        Assert.Equal(text, w.FormFields()(N("Y2")))
+    End Sub
+
+    <Fact>
+    Public Sub AppFormulaKeepsTypedValuesAndRecomputesServerFormulas()
+        w.GetPage("Appfunc/main.aspx?repref=1")
+        w.PostBack("btnAppFormula", "", WebTestHelper.Values(N("D6"), "999", N("Y1"), "李四", N("B4"), "3", N("B5"), "4", N("B8"), "5", N("C8"), "6"))
+        Assert.Equal("999|李四|7|11", String.Join("|", V("D6"), V("Y1"), V("B6"), V("D8")))
+    End Sub
+
+    <Fact>
     Public Sub SaveChecksValuesThenHandsThemToSavePage()
         w.GetPage("Appfunc/main.aspx?repref=1&rcId=1")
         w.PostBack("btnSave", "", WebTestHelper.Values(N("D6"), "abc", N("D1"), "x"))
@@ -167,6 +185,16 @@ Public Class ReportFormTests
         w.PostBack("btnAppFormula")
         Assert.Contains("<option selected=""selected"" value=""Pie"">", w.Html)
         Assert.Contains("<caption>产品数量 (Pie)</caption>", w.Html)
+    End Sub
+
+    <Fact>
+    Public Sub ChartShowsThePageValuesAndStaysAfterInsert()
+        w.GetPage("Appfunc/main.aspx?repref=1")
+        Type("B4", "50")
+        Assert.Contains("width:200px""></div></td><td>50</td>", w.Html)
+        w.PostBack(N("btnR2_6"))
+        Assert.Contains("name=""cboChartType""", w.Html)
+        Assert.Contains("<caption>产品数量 (Bar)</caption><tr><td></td><td><div style=""background-color:#6A8CCB;height:12px;width:200px""></div></td><td>50</td>", w.Html)
     End Sub
 
     <Fact>

@@ -67,6 +67,10 @@ Public Class main
     End Sub
 
 #End Region
+    '不縮排輸出﹐多行欄位(textarea)的內容纔不會帶入定位字元
+    Protected Overrides Function CreateHtmlTextWriter(ByVal tw As System.IO.TextWriter) As HtmlTextWriter
+        Return New HtmlTextWriter(tw, "")
+    End Function
 
     '**************************************************************************************
     '* 過程說明：呈示報表用PostBack法﹐以服務器控件
@@ -404,6 +408,8 @@ Public Class main
     Sub newGrid(ByVal SNode As Xml.XmlNode, ByVal no As Integer)
 
         Dim newPanel As New System.Web.UI.WebControls.Panel
+        '先加入容器(還原ViewState)﹐再設定顯示﹐所選工作表纔不被舊狀態覆蓋
+        PanelMain.Controls.Add(newPanel)
         With newPanel
             .ID = "Panel" & no.ToString()
             .Style("DISPLAY") = " none"
@@ -414,7 +420,6 @@ Public Class main
             .Attributes.Add("ms_positioning", "FlowLayout")
 
         End With
-        PanelMain.Controls.Add(newPanel)
 
         Dim InfoHash As New System.Collections.Hashtable
         InfoHash.Add("rn", SNode.Attributes("rn").Value)
@@ -1893,6 +1898,16 @@ Public Class main
             errWindow.errDebug(Me, Item.ErrNumber - vbObjectError, Item.ErrDescription, True)
         End If
 
+    End Sub
+    Private Sub btnAppFormula_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAppFormula.Click
+        '保存輸入值﹐重算服務器公式
+        updNodeValue(mBookXml, mBookRoot)
+        If Not mFsRoot Is Nothing Then
+            For Each FNode As Xml.XmlNode In mFsRoot.SelectNodes("formula[@type='1']")
+                setFValue(FNode, mFsRoot, mBookRoot)
+            Next
+        End If
+        Session("XML") = mBookRoot.OuterXml
     End Sub
     Sub refreshChart(ByVal sender As Object, ByVal e As System.EventArgs)
         '刷新曲線欄位值

@@ -15,6 +15,9 @@ Namespace inc
         ''' </summary>
         Public Shared Sub setCharts(ByVal page As System.Web.UI.Page, ByVal chartsXml As String, ByVal bookRoot As System.Xml.XmlElement, ByVal handler As EventHandler)
             If chartsXml = "" Or bookRoot Is Nothing Then Exit Sub
+            ' Drawn again once the page's handlers are done, with their values and into sheets that they built anew.
+            If page.Items("charts") Is Nothing Then AddHandler page.PreRenderComplete, Sub() setCharts(page, page.Items("charts")(0), page.Items("charts")(1), page.Items("charts")(2))
+            page.Items("charts") = New Object() {chartsXml, bookRoot, handler}
             Dim doc As New System.Xml.XmlDocument
             doc.LoadXml(chartsXml)
             Dim i As Integer

@@ -135,9 +135,9 @@ Public Class fsCls
         For Each aNode In aNodeList
             aNode.Attributes(strAttr2).Value = CStr(CInt(aNode.Attributes(strAttr2).Value) + 1)
         Next
-        sTemp = "sheet/table[" & strAttr3 & "<='" & N.ToString & "' and (" & strAttr3 & "+" & strAttr5 & ")>='" & N.ToString & "' and @type='" & rnType & "']"
-        ' Takes the first table of the matching type whose range covers N. The new cells are
-        ' placed in it.
+        sTemp = "sheet[@index='" & (CInt(Sheet) + 1).ToString & "']/table[@id='" & tId & "' and " & strAttr3 & "<='" & N.ToString & "' and (" & strAttr3 & "+" & strAttr5 & ")>='" & N.ToString & "' and @type='" & rnType & "']"
+        ' Takes table tId of this sheet, of the matching type and with a range that covers N. The
+        ' new cells are placed in it.
         mNode = oBRoot.SelectSingleNode(sTemp)
 
         ' AppendChild moves the node out of NewNode, so Item(0) is always the next one. The loop
