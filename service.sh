@@ -13,11 +13,11 @@ key=$(sed -n 's/.*OpenSubKey("\([^"]*\)").*/\1/p' 002_ESService/src/ESService.vb
 reg="/etc/mono/registry/LocalMachine/$(printf %s "$key" | tr 'A-Z\\' 'a-z/')"
 running() { [ -s "$lock" ] && kill -0 "$(cat "$lock")" 2>/dev/null; }
 count() { ls "$logs"/Application/*.log 2>/dev/null | wc -l; }
-# Entries after the first $1: time and message.
+# Entries after the first $1: time and message (without the NUL that Mono stores after each message).
 log() {
   ls -v "$logs"/Application/*.log 2>/dev/null | tail -n +$(($1 + 1)) | xargs -r -d '\n' awk 'FNR == 1 { p = 0 }
     /^TimeGenerated:/ { t = $2 } p { print substr(t, 1, 4) "-" substr(t, 5, 2) "-" substr(t, 7, 2) " " substr(t, 9, 2) ":" substr(t, 11, 2) ":" substr(t, 13, 2) "  " $0 }
-    /^ReplacementStrings:/ { p = 1 }'
+    /^ReplacementStrings:/ { p = 1 }' | tr -d '\000'
 }
 case "${1:-}" in
 start)

@@ -146,16 +146,26 @@ Public Class WebStartTests
         Dim w As New WebTestHelper
         w.SignIn("wang", "wang123")
         Assert.Equal(1, Sessions())
-        w.GetPage("main/head.aspx")
+        Assert.Contains("main.aspx?wiId=3", w.GetPage("main/todolist.aspx"))
+        Assert.Contains("target=""_top""", w.GetPage("main/head.aspx"))
         w.PostBack("btnLeave")
         Assert.Equal(0, Sessions())
+        Assert.EndsWith("/esWeb/login.aspx", w.Url)
+        Assert.DoesNotContain("main.aspx?wiId=", w.GetPage("main/todolist.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub MenuWithoutSessionOpensErrorPopup()
+        Dim m As Match = Regex.Match(New WebTestHelper().GetPage("main/left_begin.aspx"), "window\.open\(""HTTP://localhost/esWeb/(inc/showError\.aspx\?[^""]+)""")
+        Assert.True(m.Success)
+        Assert.Contains("is not reachable", New WebTestHelper().GetPage(m.Groups(1).Value))
     End Sub
 
     <Fact>
     Public Sub ErrorPageShowsNumberAndMessageWithBreaks()
         Dim w As New WebTestHelper
-        Dim html As String = w.GetPage("inc/showError.aspx?errNumber=-3001&errMessage=" & Uri.EscapeDataString("first" & vbCrLf & "second"))
+        Dim html As String = w.GetPage("inc/showError.aspx?errNumber=-3001&errMessage=" & Uri.EscapeDataString("first" & vbCrLf & "second.<p>Please"))
         Assert.Contains("<span id=""lblNumber"">-3001</span>", html)
-        Assert.Contains("<span id=""lblError"">first<br><br>second</span>", html)
+        Assert.Contains("<span id=""lblError"">first<br><br>second.<p>Please</span>", html)
     End Sub
 End Class

@@ -1,4 +1,4 @@
-<%@ Page Inherits="ESWeb.inc.showError" AutoEventWireup="false" %>
+<%@ Page Inherits="ESWeb.inc.showError" AutoEventWireup="false" ValidateRequest="false" %>
 <html>
 <head><title><%# mRm.GetString("00202") %></title></head>
 <body>

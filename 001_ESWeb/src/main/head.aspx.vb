@@ -32,6 +32,8 @@ Namespace main
             Dim MySession As New ESSa.Sessions
             MySession.Connect(CStr(Session.Item("serverName")), "")
             MySession.Terminate(CStr(Session.Item("connId")))
+            Session.Abandon()
+            Response.Redirect("../login.aspx")
 
         End Sub
     End Class

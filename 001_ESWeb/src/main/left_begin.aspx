@@ -8,5 +8,5 @@ function turnit(n) {
 }
 </script>
 </head>
-<body></body>
+<body><form id="Form1" method="post" runat="server"></form></body>
 </html>
