@@ -115,6 +115,7 @@ Public Class ESService
             ' A missing key or value throws here. The catch leaves msServer empty and startup goes
             ' on with it.
             msServer = CStr(mRegKey.GetValue("DBServer"))
+            mRegKey.Close()
         Catch ex As Exception
             msServer = ""
             EventLog.WriteEntry("ESService", "No register entry")
