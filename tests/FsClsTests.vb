@@ -23,6 +23,20 @@ Public Class FsClsTests
         Assert.False(fsCls.InsertRC(3, 0, "1", Nothing, Nothing, fs, Nothing, u, sXml, sFs))
     End Sub
 
+    ''' <summary>
+    ''' Inserts row 3: each reference of E6's formula moves once, the range R3C2:R4C2 to R4C2:R5C2,
+    ''' though its new start is its old end and the single R3C2 stands at its head.
+    ''' </summary>
+    <Fact>
+    Public Sub InsertRCMovesEachReferenceOnce()
+        Dim b As New XmlDocument, fs As New XmlDocument
+        b.LoadXml("<book><sheet index='1' rn='6' cn='5'><table id='1' type='1' r1='2' rn='1' c1='1' cn='1'><cell id='A2' r1='2' c1='1'><text/></cell></table><table id='2' type='0' r1='6' rn='1' c1='5' cn='1'><cell id='E6' r1='6' c1='5'><text/><formula>=R3C2+SUM(R3C2:R4C2)+R4C2</formula></cell></table></sheet></book>")
+        Dim area As String = "<area sheet='0' r1='{0}' r2='{1}' rtext1='R{0}' rtext2='{2}' rExpand='0'>{3}</area>"
+        fs.LoadXml("<formula><formula resultSheet='0' resultCell='E6'><areas>" & String.Format(area, 3, 3, "", "R3C2") & String.Format(area, 3, 4, "R4", "R3C2:R4C2") & String.Format(area, 4, 4, "", "R4C2") & "</areas></formula></formula>")
+        Assert.True(fsCls.InsertRC(3, 0, "1", b, b.DocumentElement, fs, fs.DocumentElement, "R", "", ""))
+        Assert.Equal("=R4C2+SUM(R4C2:R5C2)+R5C2", b.SelectSingleNode("//cell[@id='E6']/formula").InnerText)
+    End Sub
+
     ''' <summary>Inserts row 3 into table 1 of the second sheet; the first sheet's table 1 covers the same rows.</summary>
     <Fact>
     Public Sub InsertRCPutsCellsIntoTheClickedTableOfItsSheet()

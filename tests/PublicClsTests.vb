@@ -63,7 +63,7 @@ Public Class PublicClsTests
         Assert.Equal(-1, publicCls.SetDropListValue(d, "z"))
         Assert.Equal(-1, publicCls.SetDropListValue(d, Nothing, Nothing))
         Assert.Equal("b", d.SelectedValue)
-        Assert.Equal(1, publicCls.SetDropListValue(d, "[noVal]", "c"))
+        Assert.Equal(1, publicCls.SetDropListValue(d, "[noVal]", "C"))
         Assert.Equal("c", d.SelectedValue)
     End Sub
 
@@ -73,6 +73,8 @@ Public Class PublicClsTests
         publicCls.CreateDropListBydef(d, "a:A,b,c:d:e", " b")
         Assert.Equal({"a=A", "b=b"}, d.Items.Cast(Of ListItem).Select(Function(i) i.Value & "=" & i.Text).ToArray)
         Assert.Equal(1, d.SelectedIndex)
+        publicCls.CreateDropListBydef(d, "x:y:z,a:A,b", "b")
+        Assert.Equal("b", d.SelectedValue)
         Assert.Equal("", Scripts(mPage))
     End Sub
 
@@ -114,13 +116,14 @@ Public Class PublicClsTests
     <Fact>
     Public Sub SetPanelDisabledDisablesInputsInNestedPanels()
         Dim pal As New Panel, inner As New Panel
-        Dim t As New TextBox, d As New DropDownList, r As New RadioButton, b As New Button, c As New CheckBox
+        Dim t As New TextBox, d As New DropDownList, r As New RadioButton, b As New Button, c As New CheckBox, h As New HtmlControls.HtmlInputText
         For Each x As Control In {t, d, b, inner}
             pal.Controls.Add(x)
         Next
         inner.Controls.Add(r)
         inner.Controls.Add(c)
+        inner.Controls.Add(h)
         publicCls.setPanelDisabled(pal)
-        Assert.Equal({False, False, False, True, True}, {t.Enabled, d.Enabled, r.Enabled, b.Enabled, c.Enabled})
+        Assert.Equal({False, False, False, True, True, True}, {t.Enabled, d.Enabled, r.Enabled, b.Enabled, c.Enabled, h.Disabled})
     End Sub
 End Class

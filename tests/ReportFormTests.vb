@@ -97,10 +97,23 @@ Public Class ReportFormTests
     End Sub
 
     <Fact>
+    Public Sub DropDownWithFormulaOptionsAndUnlistedTextOpens()
+        Dim doc As XmlDocument = WebTestHelper.Store()
+        Dim b2 As XmlElement = doc.SelectSingleNode("/db/cases/case[@id='1']/book//cell[@id='B2']")
+        b2.SelectSingleNode("text").InnerText = "欧元"
+        CType(b2.SelectSingleNode("options"), XmlElement).SetAttribute("formula", "=R1C1")
+        doc.Save(New Uri(doc.BaseURI).LocalPath)
+        w.GetPage("Appfunc/main.aspx?repref=1&rcId=1")
+        Assert.Matches("name=""Grid0\$ctl\d+\$B2""[^>]*>\s*<option [^>]*value=""人民币"">人民币</option>\s*<option value=""美元"">美元</option>\s*</select>", w.Html)
+    End Sub
+
+    <Fact>
     Public Sub TypedNumberRecomputesServerFormulaAndClientFormulaIsEmitted()
         w.GetPage("Appfunc/main.aspx?repref=1")
         Dim b4 As String = Cid("B4"), c4 As String = Cid("C4")
-        Assert.Contains("sub " & b4 & "_onchange" & vbCrLf & "on error resume next " & vbCrLf & "call cal" & c4, w.Html)
+        ' B4 is also a parameter of the server formula B6, so its change posts back instead.
+        Assert.Contains("sub " & Cid("D2") & "_onchange" & vbCrLf & "on error resume next " & vbCrLf & "call cal" & c4, w.Html)
+        Assert.DoesNotContain("sub " & b4 & "_onchange", w.Html)
         Assert.Contains("sub cal" & c4 & vbCrLf, w.Html)
         Assert.Contains("sSpec= isNeg(theDoc.all(""" & b4 & """).value) & ""*"" & isNeg(theDoc.all(""" & Cid("D2") & """).value)", w.Html)
         Assert.Contains("theDoc.all(""" & c4 & """).value = result", w.Html)

@@ -166,6 +166,6 @@ Public Class WebStartTests
         Dim w As New WebTestHelper
         Dim html As String = w.GetPage("inc/showError.aspx?errNumber=-3001&errMessage=" & Uri.EscapeDataString("first" & vbCrLf & "second.<p>Please"))
         Assert.Contains("<span id=""lblNumber"">-3001</span>", html)
-        Assert.Contains("<span id=""lblError"">first<br><br>second.<p>Please</span>", html)
+        Assert.Contains("<span id=""lblError"">first<br><br>second.&lt;p&gt;Please</span>", html)
     End Sub
 End Class

@@ -171,7 +171,7 @@ Public Class publicCls
                 .DataValueField = dt.Columns(0).Caption
                 '第二列作为DropDownList的text
                 .DataTextField = .DataValueField
-                If dt.Columns.Count = 2 Then
+                If dt.Columns.Count >= 2 Then
                     .DataTextField = dt.Columns(1).Caption
                 End If
                 .DataBind()
@@ -222,7 +222,7 @@ Public Class publicCls
                     Return 1
                 End If
             ElseIf String.Compare(sText, "[noText]") <> 0 Then
-                li = objDropDownList.Items.FindByValue(sText.Trim)
+                li = objDropDownList.Items.FindByText(sText.Trim)
                 If Not (li Is Nothing) Then
                     objDropDownList.SelectedIndex = -1
                     li.Selected = True
@@ -270,8 +270,8 @@ Public Class publicCls
                 ElseIf valAry.Length = 1 Then
                     objDropDownList.Items.Add(valAry(0))
                 End If
-                '设置默认值
-                If String.Compare(valAry(0).Trim, defaultVal.Trim) = 0 Then k = i
+                '设置默认值: the index of the item added, as a skipped entry adds none
+                If valAry.Length <= 2 And String.Compare(valAry(0).Trim, defaultVal.Trim) = 0 Then k = objDropDownList.Items.Count - 1
             Next
             objDropDownList.SelectedIndex = k
         Catch ex As Exception
@@ -529,7 +529,7 @@ Public Class publicCls
     Public Shared Sub setPanelDisabled(ByRef pal As Panel)
         '将Panel内的所有tag设置成不可用
         Dim tlist As String
-        tlist = "|dropdownlist|textbox|radiobutton|HtmlInputText|"
+        tlist = "|dropdownlist|textbox|radiobutton|htmlinputtext|"
         Dim c As Object
         Dim s As String
         ' Type names are lowercased and bounded by "|", so only exact whole names match. Only
@@ -537,7 +537,8 @@ Public Class publicCls
         For Each c In pal.Controls
             s = c.GetType().Name.ToLower()
             If tlist.IndexOf("|" + s + "|") <> -1 Then
-                c.enabled = False
+                ' An HTML input has Disabled where the web controls have Enabled.
+                If s = "htmlinputtext" Then c.Disabled = True Else c.enabled = False
             End If
 
 

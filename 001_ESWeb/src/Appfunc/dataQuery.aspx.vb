@@ -284,6 +284,7 @@ Public Class dataQuery
             End If
 
             If oRecordset.EOF Or oRecordset.BOF Then
+                oRecordset.Close()
                 dbGrid1.Visible = False
                 lblRecordNum.Text = 0
                 ViewState("PageCount") = 1
@@ -312,16 +313,15 @@ Public Class dataQuery
             End If
 
             Dim j As Integer
-            Do While (Not (oRecordset.EOF Or oRecordset.BOF)) And i < ((ViewState("CurrentPageIndex") + 1) * PageSize)
-                If i >= ViewState("CurrentPageIndex") * PageSize Then
-                    oDataRow = oDataTable.NewRow
+            ' Every row is read, so the sort below orders the whole result before the page is taken.
+            Do While Not (oRecordset.EOF Or oRecordset.BOF)
+                oDataRow = oDataTable.NewRow
 
-                    oDataRow(0) = "repref=" & Session("repref") & "&rcId=" & oRecordset.Fields("rcId").Value
-                    For j = 1 To oRecordset.Fields.Count
-                        oDataRow(j) = oRecordset.Fields(j - 1).Value
-                    Next
-                    oDataTable.Rows.Add(oDataRow)
-                End If
+                oDataRow(0) = "repref=" & Session("repref") & "&rcId=" & oRecordset.Fields("rcId").Value
+                For j = 1 To oRecordset.Fields.Count
+                    oDataRow(j) = oRecordset.Fields(j - 1).Value
+                Next
+                oDataTable.Rows.Add(oDataRow)
                 oRecordset.MoveNext()
                 i += 1
             Loop
@@ -352,7 +352,8 @@ Public Class dataQuery
                     CType(.Columns(2), HyperLinkColumn).Text = mRm.GetString("00047") '"名称"
                     CType(.Columns(3), ButtonColumn).Text = mRm.GetString("00087") '"数据录入"  
                     .HeaderStyle.BackColor = Color.FromName(Application("thBgColor"))
-                    .DataSource = dvData
+                    .DataSource = New PagedDataSource With {.DataSource = dvData, .AllowPaging = True, _
+                        .PageSize = PageSize, .CurrentPageIndex = ViewState("CurrentPageIndex")}
                     .PageSize = PageSize
                     .DataBind()
 
@@ -397,10 +398,9 @@ Public Class dataQuery
             Dim pNo As Integer = 4 '即从第5列起是页码
             For Each tbRow In dbGrid1.Controls(0).Controls
                 If Not (tbRow.FindControl("lblRcId") Is Nothing) Then
-                    If oRepCase.GetOne(1, CType(tbRow.FindControl("lblRcId"), Label).Text) Then
-                        ' 成功
-                    End If
-                    If Not (oRepCase.filler = Session("userName")) Then
+                    ' 查不到案例时同样不允许编辑
+                    If Not oRepCase.GetOne(1, CType(tbRow.FindControl("lblRcId"), Label).Text) _
+                        OrElse Not (oRepCase.filler = Session("userName")) Then
                         tbRow.Cells(3).Controls.Clear()
                     End If
                 End If
@@ -478,11 +478,12 @@ Public Class dataQuery
 
         If Tab.ErrNumber <> 0 Then
             errDebug(Me, Tab.ErrNumber - vbObjectError, Tab.errDescription, True)
-            dbGrid1.Visible = False
+            dbGrid.Visible = False
             Exit Sub
         End If
 
         If oRecordset.EOF Or oRecordset.BOF Then
+            oRecordset.Close()
             Exit Sub
         End If
 

@@ -1085,7 +1085,7 @@ Public Class main
             Exit Function
         End If
         If PanelMain.Controls.Count = 0 Then
-            updNodeValue = oRoot.OuterXml
+            updNodeValue = True
             Exit Function
         End If
 
@@ -1336,6 +1336,7 @@ Public Class main
         Dim CtrlType As String
         Dim ITEM As System.Web.UI.Control
         Dim tmpDataGridItem As WebControls.DataGridItem
+        Dim tmpListItem As WebControls.ListItem
 
 
         If Not PanelMain.FindControl("Panel" & no.ToString) Is Nothing Then
@@ -1367,7 +1368,7 @@ Public Class main
                                 If tmpOptNode.Attributes("formula").Value <> "" Then '有計算公式的選項清單不處理
                                     CType(ITEM, WebControls.DropDownList).Items.Clear()
                                     For Each tmpNode2 In tmpOptNode
-                                        Dim newListItem As New System.Web.UI.WebControls.ListItem(tmpNode2.SelectSingleNode("text").InnerText)
+                                        Dim newListItem As New System.Web.UI.WebControls.ListItem(tmpNode2.InnerText)
                                         CType(ITEM, WebControls.DropDownList).Items.Add(newListItem)
                                     Next
                                 End If
@@ -1377,8 +1378,9 @@ Public Class main
 
                                 CType(ITEM, WebControls.DropDownList).SelectedIndex = -1
 
-                                CType(ITEM, WebControls.DropDownList).Items.FindByText( _
-                                TmpNode.SelectSingleNode("text").InnerText).Selected = True
+                                tmpListItem = CType(ITEM, WebControls.DropDownList).Items.FindByText( _
+                                TmpNode.SelectSingleNode("text").InnerText)
+                                If Not tmpListItem Is Nothing Then tmpListItem.Selected = True
 
                             End If
                         End If
@@ -1587,6 +1589,7 @@ Public Class main
             CNode = BRoot.ChildNodes(CType(PSheet, Integer))
             TmpNode = CNode.SelectSingleNode("table/cell/text[../@id='" & PCell & "']")
 
+            factor = ""
             If Not TmpNode Is Nothing Then
                 factor = TmpNode.InnerText
             End If
@@ -1646,7 +1649,7 @@ Public Class main
         Dim PCell As String
         Dim key1 As String
         Dim newarray As Object
-        ParaNodes = mFsRoot.SelectNodes("formula/paras/para[../../@type='1' and sheet='" & PNode.Attributes("sheet").Value & "' and cell='" & PNode.Attributes("cell").Value & "']")
+        ParaNodes = mFsRoot.SelectNodes("formula/paras/para[../../@type='1' and @sheet='" & PNode.Attributes("sheet").Value & "' and @cell='" & PNode.Attributes("cell").Value & "']")
         If ParaNodes.Count > 0 Then Exit Sub
 
 
@@ -2028,7 +2031,7 @@ Public Class main
         Dim tmpValue As String
         Dim sDate As String
         For Each vNode In vNodes
-            If vNode.Attributes("value") Is Nothing Then Return False
+            If vNode.Attributes("value") Is Nothing Then Continue For
             tmpValue = vNode.Attributes("value").Value
             sDate = ""
             If IsNumeric(tmpValue) Then
@@ -2081,7 +2084,7 @@ Public Class main
         For Each vNode In vNodes
             If vNode.Attributes("value") Is Nothing Then
 
-                Return False
+                Continue For
             End If
             tmpValue = vNode.Attributes("value").Value
             If IsNumeric(tmpValue) Then

@@ -242,14 +242,10 @@ Public Class rptQuery
                     Me.ViewState("CurrentPageIndex") = Me.ViewState("PageCount") - 1
                 End If
 
-                For intLoop1 = 0 To intLoop - 1
-                    ' Only the current page's slice of the XML becomes rows, so the DataView sort
-                    ' below orders those rows only.
-                    If intLoop1 + Me.ViewState("CurrentPageIndex") * intLoop >= objXMLDOMNode.ChildNodes.Count Then
-                        Exit For
-                    End If
-
-                    objXMLDOMNodeList = objXMLDOMNode.ChildNodes(intLoop1 + Me.ViewState("CurrentPageIndex") * intLoop) 'CurrentPageIndex 当前页
+                For intLoop1 = 0 To objXMLDOMNode.ChildNodes.Count - 1
+                    ' Every case becomes a row, so the DataView sort below orders the whole list
+                    ' before the current page is taken from it.
+                    objXMLDOMNodeList = objXMLDOMNode.ChildNodes(intLoop1)
                     Dim drTemp As DataRow
                     drTemp = dtTemp.NewRow
 
@@ -284,7 +280,8 @@ Public Class rptQuery
 
                     .HeaderStyle.BackColor = System.Drawing.Color.FromName(Application("thBgColor"))
 
-                    .DataSource = dvData
+                    .DataSource = New PagedDataSource With {.DataSource = dvData, .AllowPaging = True, _
+                        .PageSize = intLoop, .CurrentPageIndex = Me.ViewState("CurrentPageIndex")}
                     .PageSize = intLoop
                     .DataBind()
                     If .AllowSorting Then
@@ -328,11 +325,10 @@ Public Class rptQuery
                 ' they are skipped.
                 For Each rowItem In dbGrid.Controls(0).Controls 'DataGridItem
                     If Not rowItem.FindControl("lblId") Is Nothing Then
-                        If Not objAgent.GetOne(1, CType(rowItem.FindControl("lblId"), System.Web.UI.WebControls.Label).Text) Then
-                        End If
-                        If Not (objAgent.filler = Session("userName")) Then
+                        If Not objAgent.GetOne(1, CType(rowItem.FindControl("lblId"), System.Web.UI.WebControls.Label).Text) _
+                            OrElse Not (objAgent.filler = Session("userName")) Then
                             ' Cell 1 is the ButtonColumn. Emptying it removes the link for cases
-                            ' the current user did not file.
+                            ' the current user did not file, or whose lookup failed.
                             rowItem.Cells(1).Controls.Clear()
                         End If
                     End If

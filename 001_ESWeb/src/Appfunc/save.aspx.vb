@@ -445,10 +445,10 @@ Public Class save
             Me.hy = 2
         End If
         Me.dd = Today.Day.ToString
-        ' Half-month from the day, for example day 15 gives 1 and day 16 gives 2.
-        Me.hm = (Me.dd - 1) \ 15 + 1
-        ' Ten-day period from the day, for example day 11 gives 2 and day 21 gives 3.
-        Me.td = (Me.dd - 1) \ 10 + 1
+        ' Half-month from the day, for example day 15 gives 1 and days 16 to 31 give 2.
+        Me.hm = Math.Min((Me.dd - 1) \ 15 + 1, 2)
+        ' Ten-day period from the day, for example day 11 gives 2 and days 21 to 31 give 3.
+        Me.td = Math.Min((Me.dd - 1) \ 10 + 1, 3)
         ' Shift from the hour: hours 0–7 give 0, 8–15 give 1, 16–23 give 2. This is used directly
         ' as a 0-based list index.
         Me.ws = Now.Hour() \ 8

@@ -18,6 +18,7 @@ Public Class fsCls
     Public Shared Function InsertRC(ByVal N As Integer, ByVal Sheet As Integer, ByVal tId As String, ByRef oBXML As XmlDocument, ByRef oBRoot As XmlElement, ByRef oFXML As XmlDocument, ByRef oFRoot As XmlElement, ByVal RCMark As String, ByRef sXML As String, ByRef sFsXML As String) As Boolean
         Dim i As Integer
         Dim iPos As Integer
+        Dim iColon As Integer
         Dim j As Integer
         Dim ili As Integer
         Dim Ic1 As Integer
@@ -189,9 +190,10 @@ Public Class fsCls
                 End If
 
 
+                ' The start reference is the first occurrence in the area's text.
                 If strFormula <> textRan2 Then
 
-                    strCon1 = Replace(formula, textRan2, strFormula)
+                    strCon1 = Replace(formula, textRan2, strFormula, 1, 1)
                 End If
 
 
@@ -219,19 +221,26 @@ Public Class fsCls
                         strFormula = RCMark & CStr(j)
                     End If
 
+                    ' The end reference is replaced after the ":", so a start already moved onto
+                    ' the old end text is left alone.
                     If strFormula <> textRan2 Then
-                        strCon1 = strCon1.Replace(textRan2, strFormula)
+                        iColon = InStr(strCon1, ":")
+                        strCon1 = Left(strCon1, iColon) & Replace(strCon1, textRan2, strFormula, iColon + 1, 1)
                     End If
 
                 End If
 
 
+                ' Only a whole reference is replaced: the commas around strCon let each one stand
+                ' between delimiters, and the new text is marked with Chr(1) until the end, so a
+                ' later area never matches a reference that has already moved.
                 If formula <> strCon1 Then
-                    strCon = Replace(strCon, formula, strCon1)
+                    strCon = Text.RegularExpressions.Regex.Replace(strCon, "(?<=[^\w:\]\x01])" & Text.RegularExpressions.Regex.Escape(formula) & "(?=[^\w:\[\x01])", Chr(1) & strCon1 & Chr(1))
                 End If
             Next
 
 
+            strCon = Replace(strCon, Chr(1), "")
             strCon = "=" & Mid(strCon, 2, Len(strCon) - 2)
 
             aNode.SelectSingleNode("formula").InnerText = strCon
@@ -248,9 +257,9 @@ Public Class fsCls
         'Re-Cal !!!
         MisFun = New ESSvr.MiseFuncsClass
         If MisFun.getFs(sXML, "", sFsXML) = False Then
+            Return (False)
         End If
 
-        ' The only False return is when oBXML is Nothing.
         Return (True)
 
     End Function

@@ -218,16 +218,6 @@ Module pubfunc
                 timeInfo = ""
                 timeDesc = startDate
         End Select
-        ' Only year, half-year, quarter and month cycles shift to the accounting day. For example,
-        ' with AcctDay=25 the March month starts on Feb 26 and ends on Mar 25.
-        If cycle = esCycleYear Or cycle = esCycleSemiYear Or cycle = esCycleQuarter Or cycle = esCycleMonth Then
-            If cycleType = 1 Then
-                temp = DateAdd("m", -1, startDate)
-                ' The date is rebuilt as a "yyyy-m-d" string and converted back to Date on
-                ' assignment.
-                startDate = Year(temp) & "-" & Month(temp) & "-" & AcctDay + 1
-            End If
-        End If
         ' Each end is the start plus one period minus a day, so both ends are inclusive. For
         ' example, a quarter starting Apr 1 ends Jun 30.
         Select Case cycle
@@ -240,17 +230,31 @@ Module pubfunc
             Case esCycleMonth
                 endDate = DateAdd("d", -1, DateAdd("m", 1, startDate))
             Case esCycleSemiMonth
-                endDate = DateAdd("d", -1, DateAdd("d", 15, startDate))
+                ' The second half runs to the month's last day.
+                endDate = DateAdd("d", -1, IIf(hm = 1, DateAdd("d", 15, startDate), DateSerial(yy, mm + 1, 1)))
             Case esCycleTenDay
-                endDate = DateAdd("d", -1, DateAdd("d", 10, startDate))
+                ' The third ten days run to the month's last day.
+                endDate = DateAdd("d", -1, IIf(td < 3, DateAdd("d", 10, startDate), DateSerial(yy, mm + 1, 1)))
             Case esCycleWeek
                 endDate = DateAdd("d", -1, DateAdd("ww", 1, startDate))
-            ' Day and work-shift periods cover a single calendar day.
-            Case esCycleDay
+            ' Day, work-shift and current working periods cover a single calendar day.
+            Case esCycleDay, esCycleNo
                 endDate = startDate
             Case esCycleWorkShift
                 endDate = startDate
         End Select
+        ' Only year, half-year, quarter and month cycles shift to the accounting day: the period
+        ' starts the day after it in the month before and ends on it in its last month. For
+        ' example, with AcctDay=25 the March month starts on Feb 26 and ends on Mar 25. DateSerial
+        ' carries a day that the month lacks into the next: with AcctDay=28 in 2023 the February
+        ' month ends on Feb 28 and the March month starts on Mar 1.
+        If cycle = esCycleYear Or cycle = esCycleSemiYear Or cycle = esCycleQuarter Or cycle = esCycleMonth Then
+            If cycleType = 1 Then
+                temp = DateAdd("m", -1, startDate)
+                startDate = DateSerial(Year(temp), Month(temp), AcctDay + 1)
+                endDate = DateSerial(Year(endDate), Month(endDate), AcctDay)
+            End If
+        End If
         ' The shifts split the day into three eight-hour blocks. A ws outside 1-3 leaves StartTime
         ' and EndTime as the caller passed them.
         If cycle = esCycleWorkShift Then

@@ -24,8 +24,8 @@ Namespace inc
                 'triggers databind
                 Page.DataBind()
             End If
-            lblNumber.Text = Request.QueryString("errNumber")
-            lblError.Text = Request.QueryString("errMessage").ToString.Replace(System.Convert.ToChar(System.Convert.ToInt16(13)) & System.Convert.ToChar(System.Convert.ToInt16(10)), "<br><br>")
+            lblNumber.Text = Server.HtmlEncode(Request.QueryString("errNumber"))
+            lblError.Text = Server.HtmlEncode(Request.QueryString("errMessage")).ToString.Replace(System.Convert.ToChar(System.Convert.ToInt16(13)) & System.Convert.ToChar(System.Convert.ToInt16(10)), "<br><br>")
             lblDesc.Text = mRm.GetString("00070")
         End Sub
     End Class
