@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Runs the service (002_ESService) under mono-service against the stand-in.
+# Runs the service (ESService) under mono-service against the stand-in.
 #   ./service.sh start [server]  builds, writes the server name (default localhost; "" removes the
 #                                registry key) into Mono's registry, lays a fresh copy of the seed
 #                                into run/service-data and starts the service
@@ -9,7 +9,7 @@ set -eu
 cd "$(dirname "$0")"
 run=$PWD/run lock=$PWD/run/service.lock logs=$PWD/run/eventlog
 # The key the service opens, read out of its source; Mono keeps it lower-cased under /etc/mono/registry.
-key=$(sed -n 's/.*OpenSubKey("\([^"]*\)").*/\1/p' 002_ESService/src/ESService.vb)
+key=$(sed -n 's/.*OpenSubKey("\([^"]*\)").*/\1/p' ESService/ESService.vb)
 reg="/etc/mono/registry/LocalMachine/$(printf %s "$key" | tr 'A-Z\\' 'a-z/')"
 running() { [ -s "$lock" ] && kill -0 "$(cat "$lock")" 2>/dev/null; }
 count() { ls "$logs"/Application/*.log 2>/dev/null | wc -l; }
@@ -22,7 +22,7 @@ log() {
 case "${1:-}" in
 start)
   running && { echo "already running, pid $(cat "$lock")"; exit 1; }
-  dotnet build 002_ESService/src/ESService.vbproj -nologo -v q
+  dotnet build ESService/ESService.vbproj -nologo -v q
   server=${2-localhost}
   if [ -n "$server" ]; then
     mkdir -p "$reg"
@@ -36,7 +36,7 @@ start)
   cp -r stubs/data "$run/service-data"
   n=$(count)
   ES_DATA_DIR=$run/service-data MONO_EVENTLOG_TYPE=local:$logs \
-    mono-service -l:"$lock" -d:"$run" "$PWD"/002_ESService/src/bin/Debug/net48/ESService.exe
+    mono-service -l:"$lock" -d:"$run" "$PWD"/ESService/bin/Debug/net48/ESService.exe
   for i in $(seq 100); do [ "$(count)" -gt "$n" ] && break; sleep 0.2; done
   sleep 0.5
   running || { echo "the service did not start"; exit 1; }

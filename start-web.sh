@@ -6,13 +6,13 @@ set -euo pipefail
 cd "$(dirname "$0")"
 root=$(pwd)
 "$root/stop-web.sh" >/dev/null 2>&1 || true
-dotnet build 001_ESWeb/src/ESWeb.vbproj -nologo -v q
+dotnet build ESWeb/ESWeb.vbproj -nologo -v q
 rm -rf site run/data run/www
 mkdir -p site/bin run/data run/www
-(cd 001_ESWeb/src && find . \( -path ./bin -o -path ./obj \) -prune -o -type f \
+(cd ESWeb && find . \( -path ./bin -o -path ./obj \) -prune -o -type f \
   \( -name '*.aspx' -o -name '*.asax' -o -name web.config -o -path './images/*' \) -print |
   xargs cp --parents -t "$root/site")
-cp 001_ESWeb/src/bin/Debug/net48/ESWeb.dll 001_ESWeb/src/bin/Debug/net48/ESStubs.dll site/bin/
+cp ESWeb/bin/Debug/net48/ESWeb.dll ESWeb/bin/Debug/net48/ESStubs.dll site/bin/
 cp stubs/data/*.xml run/data/
 ln -s "$root/site" run/www/esWeb
 cat > run/nginx.conf <<CONF

@@ -35,7 +35,7 @@ Public Class ServiceTests
     Public Sub New()
         Dim root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../"))
         ' The key is read from the service's source, so that no product is named here.
-        mKey = Regex.Match(File.ReadAllText(root & "002_ESService/src/ESService.vb"), "OpenSubKey\(""([^""]+)""").Groups(1).Value
+        mKey = Regex.Match(File.ReadAllText(root & "ESService/ESService.vb"), "OpenSubKey\(""([^""]+)""").Groups(1).Value
         Dim k As RegistryKey = Registry.LocalMachine.OpenSubKey(mKey)
         If k IsNot Nothing Then mOld = k.GetValue("DBServer")
         Directory.CreateDirectory(mDir & "/log")
