@@ -1,4 +1,4 @@
-<%@ Page CodeBehind="rptQuery.2.aspx.vb" AutoEventWireup="false" Inherits="ESWeb.Appfunc.rcFrame" %>
+<%@ Page CodeBehind="rcFrame.aspx.vb" AutoEventWireup="false" Inherits="ESWeb.Appfunc.rcFrame" %>
 <!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.0 Transitional//EN">
 <HTML>
 	<HEAD>

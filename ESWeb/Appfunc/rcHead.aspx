@@ -1,4 +1,4 @@
-<%@ Page CodeBehind="rptQuery.2.aspx.vb" AutoEventWireup="false" Inherits="ESWeb.Appfunc.rcHead" %>
+<%@ Page CodeBehind="rcHead.aspx.vb" AutoEventWireup="false" Inherits="ESWeb.Appfunc.rcHead" %>
 <!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.0 Transitional//EN">
 <HTML>
 	<HEAD>
