@@ -140,7 +140,7 @@ Namespace Appfunc
             ' any text. A CompareValidator does not check an empty box, so blank values always
             ' pass.
             Select Case Fld.BaseType
-                Case 1
+                Case esTypeNum
                     Dim NewValidate As New CompareValidator
                     With NewValidate
                         .ID = "cpv1_" & mRowIndex
@@ -154,7 +154,7 @@ Namespace Appfunc
                         .Visible = True
                     End With
                     newTableCell.Controls.Add(NewValidate)
-                Case 3
+                Case esTypeDate
                     Dim NewValidate As New CompareValidator
                     With NewValidate
                         .ID = "cpv1_" & mRowIndex
@@ -183,7 +183,7 @@ Namespace Appfunc
             End With
             newTableCell.Controls.Add(newText)
             Select Case Fld.BaseType
-                Case 1
+                Case esTypeNum
                     Dim NewValidate As New CompareValidator
                     With NewValidate
                         .ID = "cpv2_" & mRowIndex
@@ -197,7 +197,7 @@ Namespace Appfunc
                         .Visible = True
                     End With
                     newTableCell.Controls.Add(NewValidate)
-                Case 3
+                Case esTypeDate
                     Dim NewValidate As New CompareValidator
                     With NewValidate
                         .ID = "cpv2_" & mRowIndex

@@ -399,7 +399,7 @@ Public Class dataQuery
             For Each tbRow In dbGrid1.Controls(0).Controls
                 If Not (tbRow.FindControl("lblRcId") Is Nothing) Then
                     ' 查不到案例时同样不允许编辑
-                    If Not oRepCase.GetOne(1, CType(tbRow.FindControl("lblRcId"), Label).Text) _
+                    If Not oRepCase.GetOne(esById, CType(tbRow.FindControl("lblRcId"), Label).Text) _
                         OrElse Not (oRepCase.filler = Session("userName")) Then
                         tbRow.Cells(3).Controls.Clear()
                     End If

@@ -174,7 +174,7 @@ Public Class haveDone
         wItems = New ESWorkFlow.workItems
         Call wItems.Connect(Session.Item("ServerName"), Session.Item("DBName"))
 
-        If Not wItems.GetAll(Session.Item("UserId"), 2) Then
+        If Not wItems.GetAll(Session.Item("UserId"), wiState_close) Then
             ' Subtracting vbObjectError turns the component's error code back into its small
             ' number.
             errWindow.errDebug(Me, wItems.ErrNumber - vbObjectError, wItems.ErrDescription, True)

@@ -674,7 +674,7 @@ Public Class main
         If miIfHasComma = 1 And dictTmp.ContainsKey("baseType") Then
             '增加數字千分位顯示
             Dim dblValue As Double
-            If dictTmp("baseType") = 1 Then
+            If dictTmp("baseType") = esTypeNum Then
                 If IsNumeric(dictTmp("text")) Then
                     dblValue = CType(dictTmp("text"), Double)
                     dictTmp("text") = dblValue.ToString("N", myFormat)
@@ -1183,7 +1183,6 @@ Public Class main
         Dim BaseType As String
         Dim StringValue As String
         Dim FocusItem As WebControls.ListItem
-        Dim objTag As String
 
         For Each tmpDataGridItem In Grid.Items '循環每行
 
@@ -1201,11 +1200,11 @@ Public Class main
                             If StringValue.Trim <> "" Then
                                 If Not TNode.SelectSingleNode("fld").Attributes("baseType") Is Nothing Then
                                     BaseType = TNode.SelectSingleNode("fld").Attributes("baseType").Value
-                                    If BaseType = CStr(1) Then
+                                    If BaseType = CStr(esTypeNum) Then
                                         If Not IsNumeric(StringValue) Then
                                             TextError = "*"
                                         End If
-                                    ElseIf BaseType = CStr(3) Then
+                                    ElseIf BaseType = CStr(esTypeDate) Then
 
                                         If Not IsDate(StringValue) Then
 
@@ -1266,12 +1265,12 @@ Public Class main
                             '若該欄位需要檢查
                             If StringValue.Trim <> "" Then
                                 If Not TNode.SelectSingleNode("fld").Attributes("baseType") Is Nothing Then
-                                    objTag = TNode.SelectSingleNode("fld").Attributes("baseType").Value
-                                    If objTag = CStr(1) Then
+                                    BaseType = TNode.SelectSingleNode("fld").Attributes("baseType").Value
+                                    If BaseType = CStr(esTypeNum) Then
                                         If Not IsNumeric(StringValue) Then
                                             TextError = "*"
                                         End If
-                                    ElseIf objTag = CStr(3) Then
+                                    ElseIf BaseType = CStr(esTypeDate) Then
 
                                         If Not IsDate(StringValue) Then
 
@@ -2014,7 +2013,7 @@ Public Class main
 
             If Not Fld.Attributes("baseType") Is Nothing Then
                 Dim BaseType As String = Fld.Attributes("baseType").Value
-                If CType(BaseType, Double) <> 1 And CType(BaseType, Double) <> 4 Then
+                If CType(BaseType, Double) <> esTypeNum And CType(BaseType, Double) <> esTypeLogic Then
                     Return True
                 End If
             End If
@@ -2024,7 +2023,7 @@ Public Class main
 
     Function setDateByValue(ByRef bookRoot As System.Xml.XmlElement) As Boolean
         Dim vNodes As Xml.XmlNodeList = _
-            bookRoot.SelectNodes("sheet/table/cell/text[../fld/@baseType='" & CStr(3) & "']")
+            bookRoot.SelectNodes("sheet/table/cell/text[../fld/@baseType='" & CStr(esTypeDate) & "']")
         If vNodes.Count = 0 Then Return False
 
         Dim vNode As Xml.XmlNode
@@ -2049,7 +2048,7 @@ Public Class main
 
     Function setValueByDate(ByRef bookRoot As System.Xml.XmlElement) As Boolean
         Dim vNodes As Xml.XmlNodeList = _
-            bookRoot.SelectNodes("sheet/table/cell/text[../fld/@baseType='" & CStr(3) & "']")
+            bookRoot.SelectNodes("sheet/table/cell/text[../fld/@baseType='" & CStr(esTypeDate) & "']")
         If vNodes.Count = 0 Then Return False
         Dim tmpValue As String
         Dim vNumber As Double
@@ -2075,7 +2074,7 @@ Public Class main
     End Function
     Function AddComma(ByRef bookRoot As System.Xml.XmlElement) As Boolean
         Dim vNodes As Xml.XmlNodeList = _
-            bookRoot.SelectNodes("sheet/table/cell/text[../fld/@baseType='" & CStr(1) & "']")
+            bookRoot.SelectNodes("sheet/table/cell/text[../fld/@baseType='" & CStr(esTypeNum) & "']")
         If vNodes.Count = 0 Then Return False
         Dim tmpValue As String
         Dim vNumber As String
@@ -2097,7 +2096,7 @@ Public Class main
     End Function
     Function RemoveComma(ByRef bookRoot As System.Xml.XmlElement) As Boolean
         Dim vNodes As Xml.XmlNodeList = _
-            bookRoot.SelectNodes("sheet/table/cell/text[../fld/@baseType='" & CStr(1) & "']")
+            bookRoot.SelectNodes("sheet/table/cell/text[../fld/@baseType='" & CStr(esTypeNum) & "']")
         If vNodes.Count = 0 Then Return False
         Dim tmpValue As String
         Dim vNumber As String

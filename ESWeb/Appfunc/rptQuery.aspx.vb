@@ -325,7 +325,7 @@ Public Class rptQuery
                 ' they are skipped.
                 For Each rowItem In dbGrid.Controls(0).Controls 'DataGridItem
                     If Not rowItem.FindControl("lblId") Is Nothing Then
-                        If Not objAgent.GetOne(1, CType(rowItem.FindControl("lblId"), System.Web.UI.WebControls.Label).Text) _
+                        If Not objAgent.GetOne(esById, CType(rowItem.FindControl("lblId"), System.Web.UI.WebControls.Label).Text) _
                             OrElse Not (objAgent.filler = Session("userName")) Then
                             ' Cell 1 is the ButtonColumn. Emptying it removes the link for cases
                             ' the current user did not file, or whose lookup failed.
@@ -353,7 +353,7 @@ Public Class rptQuery
             errWindow.errDebug(Me, objCase.ErrNumber - vbObjectError, objCase.ErrDescription)
             Exit Sub
         End If
-        If Not objCase.GetOne(1, caseId) Then
+        If Not objCase.GetOne(esById, caseId) Then
             Exit Sub
         End If
         ' The filler is checked again here, so a delete command is refused for other users' cases

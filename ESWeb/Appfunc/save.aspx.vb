@@ -186,11 +186,11 @@ Public Class save
 
         Select Case cbo.ID
             Case "cboRtId"
-                If Not moTmp.GetOne(1, ViewState("repref")) Then
+                If Not moTmp.GetOne(esById, ViewState("repref")) Then
                     sCboXML = " " & mRm.GetString("00061")
-                    ' Subtracting &H80040000 (vbObjectError) turns the COM error number into the
+                    ' Subtracting vbObjectError turns the COM error number into the
                     ' component's own code, for example &H80040005 gives 5.
-                    errWindow.errDebug(Me, CStr(moTmp.ErrNumber - &H80040000), moTmp.ErrDescription)
+                    errWindow.errDebug(Me, CStr(moTmp.ErrNumber - vbObjectError), moTmp.ErrDescription)
                 Else
                     sCboXML = moTmp.Name
                 End If
@@ -203,7 +203,7 @@ Public Class save
                 moAgent.Connect(Session("ServerName"), Session("DBName"))
                 sCboXML = moAgent.GetDepts()
                 If sCboXML = "" Then
-                    errWindow.errDebug(Me, CStr(moAgent.errNumber - &H80040000), moAgent.ErrDescription)
+                    errWindow.errDebug(Me, CStr(moAgent.errNumber - vbObjectError), moAgent.ErrDescription)
                 End If
 
                 ESWeb.inc.pubfunc.setCboByXML(cbo, sCboXML, "", "name", val, text)
@@ -215,7 +215,7 @@ Public Class save
                 oAgent.Connect(Session("ServerName"), Session("DBName"))
                 sUserXML = oAgent.GetUsers()
                 If sUserXML = "" Then
-                    errWindow.errDebug(Me, CStr(oAgent.errNumber - &H80040000), oAgent.ErrDescription)
+                    errWindow.errDebug(Me, CStr(oAgent.errNumber - vbObjectError), oAgent.ErrDescription)
                 End If
 
                 ESWeb.inc.pubfunc.setCboByXML(cbo, sUserXML, " : ", "id,name", val, text)
@@ -322,7 +322,7 @@ Public Class save
 
     Public Sub setTmpIndex()
         If Not moTmp.GetIndexFlag(miIndexType, msIndexFlds) Then
-            errWindow.errDebug(Me, CStr(moTmp.ErrNumber - &H80040000), moTmp.ErrDescription)
+            errWindow.errDebug(Me, CStr(moTmp.ErrNumber - vbObjectError), moTmp.ErrDescription)
             Exit Sub
         End If
 
@@ -339,7 +339,7 @@ Public Class save
 
         oTables = moTmp.GetTables("", 1, -1)
         If oTables Is Nothing Then
-            errWindow.errDebug(Me, CStr(moTmp.ErrNumber - &H80040000), moTmp.ErrDescription)
+            errWindow.errDebug(Me, CStr(moTmp.ErrNumber - vbObjectError), moTmp.ErrDescription)
             Exit Sub
         End If
 
@@ -398,12 +398,12 @@ Public Class save
         Dim oRepCase As New ESSvr.RepCase
 
         If Not oRepCase.Connect(Session("ServerName"), Session("DBName")) Then
-            errWindow.errDebug(Me, CStr(oRepCase.ErrNumber - &H80040000), oRepCase.ErrDescription)
+            errWindow.errDebug(Me, CStr(oRepCase.ErrNumber - vbObjectError), oRepCase.ErrDescription)
             Exit Sub
         End If
 
-        If Not oRepCase.GetOne(1, ViewState("rcId")) Then
-            errWindow.errDebug(Me, CStr(oRepCase.ErrNumber - &H80040000), oRepCase.ErrDescription)
+        If Not oRepCase.GetOne(esById, ViewState("rcId")) Then
+            errWindow.errDebug(Me, CStr(oRepCase.ErrNumber - vbObjectError), oRepCase.ErrDescription)
             Exit Sub
         End If
 
@@ -685,7 +685,7 @@ Public Class save
         ' the first load, so it must be connected and filled again here.
         moDepts.Connect(Session("ServerName"), Session("DBName"))
         If Not moDepts.GetAll() Then
-            errWindow.errDebug(Me, CStr(moDepts.errNumber - &H80040000), _
+            errWindow.errDebug(Me, CStr(moDepts.errNumber - vbObjectError), _
             moDepts.ErrDescription)
             Exit Sub
         End If
@@ -756,7 +756,7 @@ Public Class save
         moAgent.Connect(Session("ServerName"), Session("DBName"))
         ' An empty return from saveCase means the save failed.
         If moAgent.saveCase(oCase.OuterXml, Session("XML"), Session("charts")) = "" Then
-            errWindow.errDebug(Me, CStr(moAgent.errNumber - &H80040000), _
+            errWindow.errDebug(Me, CStr(moAgent.errNumber - vbObjectError), _
             moAgent.ErrDescription)
             Exit Sub
         Else
@@ -808,7 +808,7 @@ Public Class save
 
         ' Checks the work item back in when the user leaves.
         If Not oItem.checkIn(ViewState("wiId")) Then
-            errWindow.errDebug(Me, CStr(oItem.ErrNumber - &H80040000), oItem.ErrDescription)
+            errWindow.errDebug(Me, CStr(oItem.ErrNumber - vbObjectError), oItem.ErrDescription)
             Exit Sub
         End If
 

@@ -166,12 +166,12 @@ Public Class todolist
             ' Paging starts at the first page only on the initial request.
             ViewState("CurrentPageIndex") = 0
             Dim objRep As New ESAgent.repAgent
-            ' The agent's error number is reported relative to &H80040000.
-            If Not objRep.Connect(Session("ServerName"), Session("DBName")) Then errDebug(Me, objRep.errNumber - &H80040000, objRep.ErrDescription, True) : Exit Sub
+            ' The agent's error number is reported relative to vbObjectError.
+            If Not objRep.Connect(Session("ServerName"), Session("DBName")) Then errDebug(Me, objRep.errNumber - vbObjectError, objRep.ErrDescription, True) : Exit Sub
             Dim strEnText As String                                         'string of the xml
             strEnText = objRep.todolist(Session("UserId"))             'call function of agent
             ' An empty string from the agent means failure.
-            If strEnText = "" Then errDebug(Me, objRep.errNumber - &H80040000, objRep.ErrDescription, True) : Exit Sub
+            If strEnText = "" Then errDebug(Me, objRep.errNumber - vbObjectError, objRep.ErrDescription, True) : Exit Sub
 
             ' The XML is kept in ViewState, so sorting and paging rebuild the grid without calling
             ' the agent again.
