@@ -129,8 +129,7 @@ Public Class publicCls
             Dim da As New SqlDataAdapter(selectCommandText, connString)
             Dim dss As New DataSet
             da.Fill(dss, "selectTable")
-            Dim dt As New DataTable
-            dt = dss.Tables("selectTable")
+            Dim dt As DataTable = dss.Tables("selectTable")
 
             ' An empty result gets one row with value "" and a resource text, so the list is never
             ' empty. This step needs at least two columns.
@@ -191,7 +190,7 @@ Public Class publicCls
             End With
             objDropDownList.Items.Add(li)
             '写入错误日志
-            errWindow.errDebug(objDropDownList.Page, CStr(-518), rmFunc(rm.GetString("00063"), objDropDownList.ID.ToString, ex.Message, selectCommandText))
+            errWindow.errDebug(objDropDownList.Page, "-518", rmFunc(rm.GetString("00063"), objDropDownList.ID.ToString, ex.Message, selectCommandText))
         End Try
 
     End Sub
@@ -232,7 +231,7 @@ Public Class publicCls
             Return -1
         Catch ex As Exception
             '写入错误日志
-            errWindow.errDebug(objDropDownList.Page, CStr(-191), rmFunc(rm.GetString("00064"), objDropDownList.ID.ToString, ex.Message))
+            errWindow.errDebug(objDropDownList.Page, "-191", rmFunc(rm.GetString("00064"), objDropDownList.ID.ToString, ex.Message))
             Return -1
         End Try
     End Function
@@ -283,7 +282,7 @@ Public Class publicCls
             End With
             objDropDownList.Items.Add(li2)
             '写入错误日志
-            errWindow.errDebug(objDropDownList.Page, CStr(-607), rmFunc(rm.GetString("00065"), objDropDownList.ID.ToString, ex.Message, strItemList))
+            errWindow.errDebug(objDropDownList.Page, "-607", rmFunc(rm.GetString("00065"), objDropDownList.ID.ToString, ex.Message, strItemList))
         End Try
 
     End Sub
@@ -359,7 +358,7 @@ Public Class publicCls
                     dbGrid.DataBind()
                 Catch nHttpException
 
-                    If nHttpException.ErrorCode = CDbl("-2147467259 ") Then dbgrid.CurrentPageIndex = dbgrid.PageCount - 1 ' 可向下移1页
+                    If nHttpException.ErrorCode = -2147467259 Then dbgrid.CurrentPageIndex = dbgrid.PageCount - 1 ' 可向下移1页
                 Finally
                     dbGrid.DataBind()
                 End Try
@@ -400,7 +399,7 @@ Public Class publicCls
             End If
         Catch ex As Exception
             '写入错误日志
-            errWindow.errDebug(dbGrid.Page, CStr(-4001), ex.Message)
+            errWindow.errDebug(dbGrid.Page, "-4001", ex.Message)
         End Try
     End Sub
 
@@ -547,8 +546,6 @@ Public Class publicCls
                 p = CType(c, Panel)
                 '遍历
                 setPanelDisabled(p)
-
-                c = p
             End If
         Next
     End Sub

@@ -68,14 +68,12 @@ Namespace Appfunc
                 ' shown.
                 errWindow.errDebug(Me, CStr(aTemp.ErrNumber - vbObjectError), aTemp.ErrDescription, True)
             Else
-                aTables = New ESData.ESTables
                 aTables = aTemp.GetTables(repref, 1, -1)
                 If aTables Is Nothing Then
                     errWindow.errDebug(Me, CStr(aTemp.ErrNumber - vbObjectError), aTemp.ErrDescription, True)
                 Else
                     ' With no tables the page shows an empty table and no error.
                     If aTables.Count() = 0 Then Exit Sub
-                    aTable = New ESData.ESTable
                     For intTable = 1 To aTables.Count
                         aTable = aTables.Item(intTable)
                         Call newTCond(aTable)
@@ -238,7 +236,7 @@ Namespace Appfunc
                         CType(TblRow.FindControl("chkfldName_" & i), CheckBox).Checked = True
                         For j = 0 To condNode.Attributes.Count - 1
                             ' Attribute names are compared in lower case.
-                            attName = CType(condNode.Attributes.Item(j).Name, String).ToLower
+                            attName = condNode.Attributes.Item(j).Name.ToLower
                             If attName = "op" Then
                                 Call publicCls.SetDropListValue(CType(TblRow.FindControl("cboop_" & i), DropDownList), condNode.Attributes.Item(j).Value, "[noText]")
                             ElseIf attName = "v1" Then
@@ -281,11 +279,11 @@ Namespace Appfunc
                         For Each myControl As Object In myTable.Controls
                             ' Controls are matched by their exact type name, compared in lower
                             ' case.
-                            If CType(myControl.GetType().Name, String).ToLower = "checkbox" Then
+                            If myControl.GetType().Name.ToLower = "checkbox" Then
                                 strFieldValue = CType(myControl, CheckBox).Text
-                            ElseIf CType(myControl.GetType().Name, String).ToLower = "dropdownlist" Then
+                            ElseIf myControl.GetType().Name.ToLower = "dropdownlist" Then
                                 strFieldValue = CType(myControl, DropDownList).SelectedItem.Value
-                            ElseIf CType(myControl.GetType().Name, String).ToLower = "textbox" Then
+                            ElseIf myControl.GetType().Name.ToLower = "textbox" Then
                                 strFieldValue = CType(myControl, TextBox).Text
                             Else : strFieldValue = Nothing
                             End If
@@ -299,7 +297,7 @@ Namespace Appfunc
                                 ' "cboop_5" gives "op", "txtv1_5" gives "v1". Renaming an ID
                                 ' prefix changes the saved XML and breaks the attribute names
                                 ' setTCondValue looks for.
-                                condAttribute = xmlDoc.CreateAttribute(myControl.id.ToString.Substring(3, CType(myControl.id.ToString.IndexOf("_"), Integer) - 3))
+                                condAttribute = xmlDoc.CreateAttribute(myControl.id.ToString.Substring(3, myControl.id.ToString.IndexOf("_") - 3))
                                 condAttribute.Value = strFieldValue
                                 condElement.Attributes.Append(condAttribute)
                             End If

@@ -205,7 +205,7 @@ Public Class dataQuery
             dbGrid1.Visible = False
 
         Else
-            Dim oTables As New ESTables
+            Dim oTables As ESTables
             oTables = oTemplate.GetTables(repref, 1, -1)
 
             '若无数据则退出
@@ -223,8 +223,8 @@ Public Class dataQuery
             End If
 
 
-            Dim oTable As New ESTable
-            Dim otbl As New ESTable
+            Dim oTable As ESTable
+            Dim otbl As ESTable
             Dim iSN As Integer = 0 '主表的序号，找到主表时退出For 循环
             Dim iTab As Integer
 
@@ -245,7 +245,7 @@ Public Class dataQuery
 
             lbl1.Text = "[ " & oTable.Name & " ]"
 
-            Dim oRecordset As New Recordset
+            Dim oRecordset As Recordset
             Dim oACMgr As New ACMgr
 
             oACMgr.Connect(Session("serverName"), Session("dbName"))
@@ -469,7 +469,7 @@ Public Class dataQuery
         Console.WriteLine()
         Dim dbGrid As New DataGrid
 
-        Dim oRecordset As New Recordset
+        Dim oRecordset As Recordset
         If (ViewState("ifHasCond") = 1) Then
             oRecordset = Tab.GetData(-1, Session("DataCond"), "'" & Replace(rcId, "'", "''") & "'", -1, 0, "", 0)
         Else

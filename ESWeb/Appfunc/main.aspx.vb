@@ -373,8 +373,8 @@ Public Class main
             Exit Sub
         End Try
         If trSheets.Cells.Count > 1 Then
-            CType(trSheets.Cells(trSheets.Cells.Count - 1), System.Web.UI.HtmlControls.HtmlContainerControl).InnerText = ""
-            CType(trSheets.Cells(trSheets.Cells.Count - 1), System.Web.UI.HtmlControls.HtmlControl).Attributes.Remove("width")
+            trSheets.Cells(trSheets.Cells.Count - 1).InnerText = ""
+            trSheets.Cells(trSheets.Cells.Count - 1).Attributes.Remove("width")
         End If
     End Sub
     Sub setSheetsBtn(ByVal SNode As Xml.XmlNode, ByVal fontColor As String, ByRef tr As System.Web.UI.HtmlControls.HtmlTableRow, ByVal no As Integer)
@@ -400,7 +400,7 @@ Public Class main
         Dim td As New System.Web.UI.HtmlControls.HtmlTableCell
         With td
             .InnerText = "|"
-            .Width = CStr(3)
+            .Width = "3"
         End With
         tr.Cells.Add(td)
 
@@ -512,7 +512,7 @@ Public Class main
 
                         If Not chkGridRCIndex( _
                             Grid, iRowIndex1, iColIndex1, ( _
-                                CType(mRm.GetString("00153"), String) & "502;")) Then
+                                mRm.GetString("00153") & "502;")) Then
                             Exit Sub
                         End If
 
@@ -537,15 +537,15 @@ Public Class main
                             End With
 
                             Dim iColIndex As Integer = 0
-                            For Each row As WebControls.TableCell In CType(Grid.Items(iRowIndex1), WebControls.TableRow).Cells()
+                            For Each cell As WebControls.TableCell In Grid.Items(iRowIndex1).Cells()
                                 If iColIndex > iColIndex1 And iColIndex <= CType(dict("cn") + iColIndex1, Integer) Then
-                                    CType(row, WebControls.WebControl).Attributes.Add("class", "td1111")
+                                    cell.Attributes.Add("class", "td1111")
                                 End If
 
                                 iColIndex = iColIndex + 1
                             Next
                         End If
-                        With CType(Grid.Items(iRowIndex1), WebControls.TableRow).Cells(iColIndex1)
+                        With Grid.Items(iRowIndex1).Cells(iColIndex1)
                             .Attributes.Add("nowrap", "true")
                             .Attributes.Remove("class")
                             .Controls.Add(newBtn)
@@ -562,7 +562,7 @@ Public Class main
 
                         If Not chkGridRCIndex( _
                             Grid, iRowIndex1, iColIndex1, ( _
-                                CType(mRm.GetString("00153"), String) & "543;")) Then
+                                mRm.GetString("00153") & "543;")) Then
                             Exit Sub
                         End If
 
@@ -589,7 +589,7 @@ Public Class main
                             Dim iRowIndex As Integer = 0
                             For Each myRow As WebControls.DataGridItem In Grid.Items
                                 If iRowIndex > iRowIndex1 And iRowIndex <= CType(dict("rn") + iRowIndex1, Integer) Then
-                                    CType(myRow.Cells(iColIndex1), WebControls.WebControl).Attributes.Add("class", "td1111")
+                                    myRow.Cells(iColIndex1).Attributes.Add("class", "td1111")
                                 End If
 
                                 iRowIndex = iRowIndex + 1
@@ -597,7 +597,7 @@ Public Class main
                         End If
 
 
-                        With CType(Grid.Items(iRowIndex1), WebControls.TableRow).Cells(iColIndex1)
+                        With Grid.Items(iRowIndex1).Cells(iColIndex1)
                             .Attributes.Add("nowrap", "true")
                             .Attributes.Remove("class")
                             .Controls.Add(newBtn)
@@ -663,11 +663,11 @@ Public Class main
         newRowIndex = CType(oriRowIndex + mBlankRowNum, Integer)
         newColIndex = CType(oriColIndex + mBlankColNum, Integer)
 
-        If Not chkGridRCIndex(Grid, newRowIndex, newColIndex, (CType((mRm.GetString("00156")), String) & "664;")) Then
+        If Not chkGridRCIndex(Grid, newRowIndex, newColIndex, (mRm.GetString("00156") & "664;")) Then
             Exit Sub
         End If
 
-        Dim myTableCell As System.Web.UI.WebControls.TableCell = CType(Grid.Items(newRowIndex), WebControls.TableRow).Cells(newColIndex)
+        Dim myTableCell As System.Web.UI.WebControls.TableCell = Grid.Items(newRowIndex).Cells(newColIndex)
 
         '防止text自動轉換數據格式
         Dim myFormat As New System.Globalization.NumberFormatInfo
@@ -723,15 +723,15 @@ Public Class main
 
         '如果占了多行，将覆盖的行的下面cell删除掉
         For i = 0 To CType(dictTmp("rn") - 1, Integer)
-            Dim TmpRow As WebControls.DataGridItem = CType(Grid.Items(newRowIndex + i), WebControls.DataGridItem)
+            Dim TmpRow As WebControls.DataGridItem = Grid.Items(newRowIndex + i)
 
             For j = 0 To CType(dictTmp("cn") - 1, Integer)
                 If i = 0 Then
                     If j <> 0 And dictTmp("cn") > 1 Then
-                        CType(CType(TmpRow, WebControls.TableRow).Cells(newColIndex + j), WebControls.TableCell).Visible = False
+                        TmpRow.Cells(newColIndex + j).Visible = False
                     End If
                 Else
-                    CType(CType(TmpRow, WebControls.TableRow).Cells(newColIndex + j), WebControls.TableCell).Visible = False
+                    TmpRow.Cells(newColIndex + j).Visible = False
                 End If
             Next
 
@@ -1024,9 +1024,9 @@ Public Class main
             CellNum = 0
             If i <> RIndex Then
 
-                kLen = CType(TmpGridRow, WebControls.TableRow).Cells.Count
+                kLen = TmpGridRow.Cells.Count
                 For k = 0 To kLen - 1
-                    TmpCell = CType(TmpGridRow, WebControls.TableRow).Cells(k)
+                    TmpCell = TmpGridRow.Cells(k)
 
                     If CIndex = 0 Then
                         Exit For
@@ -1056,7 +1056,7 @@ Public Class main
                 Next
             Else
 
-                For Each TmpCell In CType(TmpGridRow, WebControls.TableRow).Cells
+                For Each TmpCell In TmpGridRow.Cells
                     If CIndex = 0 Then
                         Exit For
                         '退出循环
@@ -1344,7 +1344,6 @@ Public Class main
 
         If gridfomu Is Nothing Then Exit Sub
 
-        ITEM = New System.Web.UI.Control
         For Each tmpDataGridItem In gridfomu.Items
             For Each TC In tmpDataGridItem.Cells
                 If TC.ID <> "" Then
@@ -1577,7 +1576,6 @@ Public Class main
         TmpNode = FNode.SelectSingleNode("paras")
 
 
-        Dim arTmp As Object = New Object()
         For Each PNode In TmpNode.ChildNodes
             PSheet = PNode.Attributes("sheet").Value
             PCell = PNode.Attributes("cell").Value
@@ -1618,14 +1616,14 @@ Public Class main
 
         Action = FNode.Attributes("action").Value
 
-        If Action = CStr(0) Then
+        If Action = "0" Then
             CNode = BRoot.ChildNodes(CType(ReSheet, Integer))
             TmpNode = CNode.SelectSingleNode("table/cell/text[../@id='" & ReCell & "']")
             If Not TmpNode Is Nothing Then
                 TmpNode.InnerText = Text
             End If
 
-        ElseIf Action = CStr(1) Then
+        ElseIf Action = "1" Then
 
         End If
 
@@ -1646,7 +1644,6 @@ Public Class main
         Dim ReCell As String
         Dim PSheet As String
         Dim PCell As String
-        Dim key1 As String
         Dim newarray As Object
         ParaNodes = mFsRoot.SelectNodes("formula/paras/para[../../@type='1' and @sheet='" & PNode.Attributes("sheet").Value & "' and @cell='" & PNode.Attributes("cell").Value & "']")
         If ParaNodes.Count > 0 Then Exit Sub
@@ -1673,8 +1670,7 @@ Public Class main
             If mReHash.ContainsKey(PCtrlId) = False Then
                 mReHash.Add(PCtrlId, "call cal" + FCtrlId)
             Else
-                key1 = PCtrlId
-                mReHash(key1) &= vbCr & "call cal" & FCtrlId
+                mReHash(PCtrlId) &= vbCr & "call cal" & FCtrlId
             End If
         End If
 
@@ -1736,7 +1732,7 @@ Public Class main
         Tmp = Tmp & "result = clearDblMarks(result) " & vbCrLf
         Tmp = Tmp & "theDoc.all(""" & FCtrlId & """)."
         Action = FNode.Attributes("action").Value
-        If Action = CStr(0) Then
+        If Action = "0" Then
             objTag = FCtrlType.ToLower
             If objTag = "tablecell" Then
                 Tmp = Tmp & "innerText"
@@ -1746,7 +1742,7 @@ Public Class main
                 Tmp = Tmp & "value"
             End If
 
-        ElseIf Action = CStr(1) Then
+        ElseIf Action = "1" Then
 
             Tmp = Tmp & "innerText"
         End If
@@ -1853,8 +1849,8 @@ Public Class main
         End If
 
         '对列号进行越界检查
-        If CIndex > (CType(Grid.Items(RIndex), System.Web.UI.WebControls.TableRow).Cells.Count - 1) Or CIndex < 0 Then
-            errWindow.errDebug(Me, -101101, desc & Grid.ID & mRm.GetString("00160") & RIndex.ToString & mRm.GetString("00161") + CIndex.ToString + mRm.GetString("00159") + (CType(Grid.Items(RIndex), System.Web.UI.WebControls.TableRow).Cells.Count - 1).ToString, True)
+        If CIndex > (Grid.Items(RIndex).Cells.Count - 1) Or CIndex < 0 Then
+            errWindow.errDebug(Me, -101101, desc & Grid.ID & mRm.GetString("00160") & RIndex.ToString & mRm.GetString("00161") + CIndex.ToString + mRm.GetString("00159") + (Grid.Items(RIndex).Cells.Count - 1).ToString, True)
             Return False
         End If
 

@@ -436,15 +436,15 @@ Public Class save
         txtUserName.Text = Session("UserName")
 
         '初始化日期
-        Me.yy = Today.Year.ToString
+        Me.yy = Today.Year
         Me.qq = DatePart(DateInterval.Quarter, Today())
-        Me.mm = Today.Month.ToString
+        Me.mm = Today.Month
         If Me.mm <= 6 Then
             Me.hy = 1
         Else
             Me.hy = 2
         End If
-        Me.dd = Today.Day.ToString
+        Me.dd = Today.Day
         ' Half-month from the day, for example day 15 gives 1 and days 16 to 31 give 2.
         Me.hm = Math.Min((Me.dd - 1) \ 15 + 1, 2)
         ' Ten-day period from the day, for example day 11 gives 2 and days 21 to 31 give 3.

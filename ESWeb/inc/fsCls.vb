@@ -78,7 +78,7 @@ Public Class fsCls
 
         ' Step 1 copies every cell of table tId that starts at N - 1, moves the copy to N and
         ' clears its text.
-        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (CInt(Sheet) + 1).ToString & "' and ../@id='" & tId & "' and " & strAttr3 & "='" & (N - 1) & "']")
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and ../@id='" & tId & "' and " & strAttr3 & "='" & (N - 1) & "']")
         For Each aNode In aNodeList
             bNode = aNode.Clone
             bNode.Attributes(strAttr).Value = CStr((CInt(bNode.Attributes(strAttr).Value) + 1))
@@ -88,7 +88,7 @@ Public Class fsCls
         Next
 
         '2)修改格子所处的行与列序号和跨行/列数
-        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (CInt(Sheet) + 1).ToString & "' and (" & strAttr3 & " >= '" & N.ToString & "' or (" & strAttr3 & "+" & strAttr5 & " >= '" & (N - 1) & "' and " & strAttr5 & ">1))]")
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and (" & strAttr3 & " >= '" & N.ToString & "' or (" & strAttr3 & "+" & strAttr5 & " >= '" & (N - 1) & "' and " & strAttr5 & ">1))]")
         For Each aNode In aNodeList
             Ic1 = CInt(aNode.Attributes(strAttr).Value)
             If Not aNode.Attributes(strAttr2) Is Nothing Then
@@ -118,7 +118,7 @@ Public Class fsCls
                 End If
             End If
         Next
-        aNodeList = oBRoot.SelectNodes("sheet/table[../@index='" & (CInt(Sheet) + 1).ToString & "' and (" & strAttr3 & " >= '" & N.ToString & "' or (" & strAttr3 & "+" & strAttr5 & " >= '" & (N - 1) & "' and " & strAttr5 & ">=1))]")
+        aNodeList = oBRoot.SelectNodes("sheet/table[../@index='" & (Sheet + 1).ToString & "' and (" & strAttr3 & " >= '" & N.ToString & "' or (" & strAttr3 & "+" & strAttr5 & " >= '" & (N - 1) & "' and " & strAttr5 & ">=1))]")
         For Each aNode In aNodeList
             Ic1 = CInt(aNode.Attributes(strAttr).Value)
             Ic2 = CInt(aNode.Attributes(strAttr2).Value)
@@ -132,11 +132,11 @@ Public Class fsCls
         Next
         '3)增加行列内容(尺寸同第二步)
         '如果恰恰是一个合并单元InsRange方法会调用mnuInsRange_Click，不会再重复插入行/列
-        aNodeList = oBRoot.SelectNodes("sheet[@index='" & (CInt(Sheet) + 1).ToString & "']")
+        aNodeList = oBRoot.SelectNodes("sheet[@index='" & (Sheet + 1).ToString & "']")
         For Each aNode In aNodeList
             aNode.Attributes(strAttr2).Value = CStr(CInt(aNode.Attributes(strAttr2).Value) + 1)
         Next
-        sTemp = "sheet[@index='" & (CInt(Sheet) + 1).ToString & "']/table[@id='" & tId & "' and " & strAttr3 & "<='" & N.ToString & "' and (" & strAttr3 & "+" & strAttr5 & ")>='" & N.ToString & "' and @type='" & rnType & "']"
+        sTemp = "sheet[@index='" & (Sheet + 1).ToString & "']/table[@id='" & tId & "' and " & strAttr3 & "<='" & N.ToString & "' and (" & strAttr3 & "+" & strAttr5 & ")>='" & N.ToString & "' and @type='" & rnType & "']"
         ' Takes table tId of this sheet, of the matching type and with a range that covers N. The
         ' new cells are placed in it.
         mNode = oBRoot.SelectSingleNode(sTemp)
@@ -153,7 +153,7 @@ Public Class fsCls
 
 
         '4）修改公式（例如：第一步发现插入前为A1公式定义在A10。如果修改后公式为B1： A20那么现在要：A9=@r1+1,A19=@r2+1）
-        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (CInt(Sheet) + 1).ToString & "' and ./formula!='']")
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and ./formula!='']")
         For Each aNode In aNodeList
             iPos = CInt(aNode.ParentNode.ParentNode.Attributes("index").Value) - 1
             strCon = "," & Mid(aNode.SelectSingleNode("formula").InnerText, 2) & ","
@@ -164,7 +164,7 @@ Public Class fsCls
                 formula = rNode.InnerText
                 j = CInt(rNode.Attributes(strAttr).Value)
                 textRan2 = rNode.Attributes(textRan).Value
-                isExpand = CBool(IIf(CDbl(rNode.Attributes(sExpend).Value) = 1, True, False))
+                isExpand = (CDbl(rNode.Attributes(sExpend).Value) = 1)
                 strCon1 = formula
 
                 If j >= N Then
@@ -247,7 +247,7 @@ Public Class fsCls
         Next
 
         '5)对应的param改名加后缀A
-        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (CInt(Sheet) + 1).ToString & "' and " & strAttr3 & " = '" & N.ToString & "']")
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and " & strAttr3 & " = '" & N.ToString & "']")
         For Each aNode In aNodeList
             Attr1 = aNode.Attributes("id")
             Attr1.Value = Attr1.Value & "A"

@@ -25,7 +25,7 @@ Namespace inc
                 Page.DataBind()
             End If
             lblNumber.Text = Server.HtmlEncode(Request.QueryString("errNumber"))
-            lblError.Text = Server.HtmlEncode(Request.QueryString("errMessage")).ToString.Replace(System.Convert.ToChar(System.Convert.ToInt16(13)) & System.Convert.ToChar(System.Convert.ToInt16(10)), "<br><br>")
+            lblError.Text = Server.HtmlEncode(Request.QueryString("errMessage")).Replace(vbCrLf, "<br><br>")
             lblDesc.Text = mRm.GetString("00070")
         End Sub
     End Class

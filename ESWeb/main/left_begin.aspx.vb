@@ -42,19 +42,19 @@ Namespace main
 
             Dim objAM As New ESSvr.ACMgr
             Dim o_Template As ESSvr.Template
-            Dim objTemplates As New ESSvr.Templates
+            Dim objTemplates As ESSvr.Templates
 
-            If Not DirectCast(objAM, ESSvr.ACMgr).Connect(CStr(Session.Item("ServerName")), CStr(Session.Item("DBName"))) Then
+            If Not objAM.Connect(CStr(Session.Item("ServerName")), CStr(Session.Item("DBName"))) Then
                 ' Error connect to server, show error
                 errWindow.errDebug(Me, objAM.ErrNumber, objAM.ErrDescription, True)
             Else
-                objTemplates = DirectCast(objAM, ESSvr.ACMgr).GetUserRTs(CInt(Uid), -1, 1) 'Application Area
+                objTemplates = objAM.GetUserRTs(CInt(Uid), -1, 1) 'Application Area
 
                 If objTemplates Is Nothing Then
                     ' Error connect to server, show error
                     errWindow.errDebug(Me, objAM.ErrNumber, objAM.ErrDescription, True)
                 Else
-                    w = DirectCast(objTemplates, ESSvr.Templates).Count
+                    w = objTemplates.Count
                     ReDim oMenu(3, w + 1) '加两个"我的任务","我完成的任务"
                     iUser = 0
 
@@ -67,7 +67,7 @@ Namespace main
                     oMenu(1, iUser) = mRm.GetString("00002") ' 已完成的任务
                     oMenu(2, iUser) = "javascript:window.parent.main.location.href='../Appfunc/haveDone.aspx';"
                     iUser = iUser + 1
-                    For Each o_Template In DirectCast(objTemplates, ESSvr.Templates)
+                    For Each o_Template In objTemplates
                         oMenu(0, iUser) = mRm.GetString("00003") ' 我的单证" 暂时先用我的任务
                         oMenu(1, iUser) = o_Template.Name
                         oMenu(2, iUser) = "../Appfunc/main.aspx?repref=" & o_Template.Id

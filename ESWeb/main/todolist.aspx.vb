@@ -214,7 +214,7 @@ Public Class todolist
             '***分页:初始
             i = 0
             j = Application("pageSize")
-            lblRecordNum.Text = CType(objeTree.ChildNodes, XmlNodeList).Count
+            lblRecordNum.Text = objeTree.ChildNodes.Count
             ' Round up, but never below one page. For example, 23 records with a page size of 10
             ' give 3 pages, and 0 records give 1 page.
             ViewState("PageCount") = System.Math.Max(1, System.Math.Ceiling((lblRecordNum.Text) / j))
@@ -227,10 +227,10 @@ Public Class todolist
             For i = 0 To j - 1
                 ' This stops early on the last page, when fewer than a full page of records
                 ' remain.
-                If i + (ViewState("CurrentPageIndex") * j) >= CType(objeTree.ChildNodes, XmlNodeList).Count Then Exit For
+                If i + (ViewState("CurrentPageIndex") * j) >= objeTree.ChildNodes.Count Then Exit For
                 ' The absolute record index is i plus the page index times the page size. For
                 ' example, page index 2 with size 10 reads records 20 to 29.
-                objListRow = CType(objeTree.ChildNodes, XmlNodeList).Item(i + (ViewState("CurrentPageIndex") * j))         'get one process row
+                objListRow = objeTree.ChildNodes.Item(i + (ViewState("CurrentPageIndex") * j))         'get one process row
                 '#######
                 'define a new row of memory to write xml data
 
