@@ -449,14 +449,14 @@ Public Class dataQuery
 
             For i = 1 To oTables.Count
                 otbl = oTables.Item(i)
-                If i <> iSN Then newDetailTabel(otbl, CType(dbGrid1.SelectedItem.FindControl("lblRcId"), Label).Text)
+                If i <> iSN Then newDetailTable(otbl, CType(dbGrid1.SelectedItem.FindControl("lblRcId"), Label).Text)
             Next
 
         End If
 
     End Sub
 
-    Public Sub newDetailTabel(ByVal Tab As ESData.ESTable, ByVal rcId As String)
+    Public Sub newDetailTable(ByVal Tab As ESData.ESTable, ByVal rcId As String)
         Dim lbl As New Label
         With lbl
             .Text = "[ " & Tab.Name & " ]"

@@ -168,7 +168,7 @@ Public Class haveDone
         Dim dt As DataTable
         Dim dr As DataRow
         Dim dv As DataView
-        Dim col As Integer
+        Dim iItem As Integer
         Dim pageSize As Integer
 
         wItems = New ESWorkFlow.workItems
@@ -194,7 +194,7 @@ Public Class haveDone
             .Add("repref", Type.GetType("System.String"))
         End With
 
-        col = 0
+        iItem = 0
 
         pageSize = Application.Item("pageSize")
         lblRecordNum.Text = wItems.Count
@@ -209,10 +209,10 @@ Public Class haveDone
 
         ' Only the current page is copied into the table. Items are 1-based, so index 2 at page
         ' size 10 reads items 21 to 30, and the loop stops early on a short last page.
-        For col = 1 To pageSize
-            If col + ViewState("CurrentPageIndex") * pageSize > wItems.Count Then Exit For
+        For iItem = 1 To pageSize
+            If iItem + ViewState("CurrentPageIndex") * pageSize > wItems.Count Then Exit For
             dr = dt.NewRow
-            wItem = wItems.Item(col + ViewState("CurrentPageIndex") * pageSize)
+            wItem = wItems.Item(iItem + ViewState("CurrentPageIndex") * pageSize)
             dr.Item("taskName") = wItem.taskName
             dr.Item("sendBy") = wItem.sendBy
             dr.Item("sendTime") = wItem.sendTime

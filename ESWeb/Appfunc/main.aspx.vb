@@ -447,17 +447,17 @@ Public Class main
         End If
 
         '--Add columns and rows to new DataTable Object............
-        Dim dtaccount As New DataTable
+        Dim dtSheet As New DataTable
 
-        Dim col_name As DataColumn
+        Dim newColumn As DataColumn
         For i = 0 To InfoHash("cn") + DblCNum - 1
-            col_name = New DataColumn(Right("000" + no.ToString, 3) & Right("00000" + CStr(i), 5))
-            dtaccount.Columns.Add(col_name)
+            newColumn = New DataColumn(Right("000" + no.ToString, 3) & Right("00000" + CStr(i), 5))
+            dtSheet.Columns.Add(newColumn)
         Next
 
         Dim row_theData(InfoHash("cn") - 1) As Object
         For i = 0 To InfoHash("rn") + DblRNum - 1
-            dtaccount.Rows.Add(row_theData)
+            dtSheet.Rows.Add(row_theData)
         Next
 
         Dim Grid As New System.Web.UI.WebControls.DataGrid
@@ -473,7 +473,7 @@ Public Class main
             .ShowFooter = False
             .ShowHeader = False
 
-            .DataSource = dtaccount
+            .DataSource = dtSheet
             .DataBind()
         End With
         newPanel.Controls.Add(Grid)
@@ -1327,7 +1327,7 @@ Public Class main
     End Sub
     Sub setCellValue(ByVal Snode As Xml.XmlNode, Optional ByVal no As Integer = 0)
 
-        Dim gridfomu As WebControls.DataGrid
+        Dim Grid As WebControls.DataGrid
         Dim TmpNode As Xml.XmlNode
         Dim tmpOptNode As Xml.XmlNode
         Dim tmpNode2 As Xml.XmlNode
@@ -1339,12 +1339,12 @@ Public Class main
 
 
         If Not PanelMain.FindControl("Panel" & no.ToString) Is Nothing Then
-            gridfomu = CType(PanelMain.FindControl("Panel" & no.ToString).FindControl("Grid" & no.ToString), WebControls.DataGrid)
+            Grid = CType(PanelMain.FindControl("Panel" & no.ToString).FindControl("Grid" & no.ToString), WebControls.DataGrid)
         End If
 
-        If gridfomu Is Nothing Then Exit Sub
+        If Grid Is Nothing Then Exit Sub
 
-        For Each tmpDataGridItem In gridfomu.Items
+        For Each tmpDataGridItem In Grid.Items
             For Each TC In tmpDataGridItem.Cells
                 If TC.ID <> "" Then
                     TmpNode = Snode.SelectSingleNode("table/cell" & "[./@id='" & TC.ID & "']")

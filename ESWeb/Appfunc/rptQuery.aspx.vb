@@ -196,11 +196,11 @@ Public Class rptQuery
             ShowButton()
         Else
             Dim objXMLDOMDocument As New XmlDocument
-            Dim objXMLDOMNodeList As XmlNode
-            Dim objXMLDOMNode As XmlElement
-            Dim intLoop As Integer
-            Dim intLoop1 As Integer
-            Dim intLoop2 As Integer
+            Dim objXMLDOMCase As XmlNode
+            Dim objXMLDOMRoot As XmlElement
+            Dim intPageSize As Integer
+            Dim intCase As Integer
+            Dim intAttr As Integer
             Dim rowItem As TableRow
 
             Dim dvData As DataView
@@ -222,11 +222,11 @@ Public Class rptQuery
                 ' returned XML.
                 objXMLDOMDocument.XmlResolver = Nothing
                 objXMLDOMDocument.LoadXml(strXML)
-                objXMLDOMNode = objXMLDOMDocument.DocumentElement
+                objXMLDOMRoot = objXMLDOMDocument.DocumentElement
 
-                intLoop1 = 0
-                intLoop = Application("pageSize")
-                lblRecordNum.Text = objXMLDOMNode.ChildNodes.Count
+                intCase = 0
+                intPageSize = Application("pageSize")
+                lblRecordNum.Text = objXMLDOMRoot.ChildNodes.Count
                 If CDbl(lblRecordNum.Text) = 0 Then
                     lblRecordNum.Text = 0
                     Me.ViewState("PageCount") = 1
@@ -235,27 +235,27 @@ Public Class rptQuery
                     Exit Sub
                 End If
                 ' For example, 23 cases with a page size of 10 gives Ceiling(2.3) = 3 pages.
-                Me.ViewState("PageCount") = System.Math.Max(1, System.Math.Ceiling((lblRecordNum.Text) / intLoop))
+                Me.ViewState("PageCount") = System.Math.Max(1, System.Math.Ceiling((lblRecordNum.Text) / intPageSize))
                 ' The list can shrink after a delete or a new condition, so the index is pulled
                 ' back to the last page. For example, index 2 with only 2 pages becomes 1.
                 If Me.ViewState("CurrentPageIndex") + 1 > Me.ViewState("PageCount") Then
                     Me.ViewState("CurrentPageIndex") = Me.ViewState("PageCount") - 1
                 End If
 
-                For intLoop1 = 0 To objXMLDOMNode.ChildNodes.Count - 1
+                For intCase = 0 To objXMLDOMRoot.ChildNodes.Count - 1
                     ' Every case becomes a row, so the DataView sort below orders the whole list
                     ' before the current page is taken from it.
-                    objXMLDOMNodeList = objXMLDOMNode.ChildNodes(intLoop1)
+                    objXMLDOMCase = objXMLDOMRoot.ChildNodes(intCase)
                     Dim drTemp As DataRow
                     drTemp = dtTemp.NewRow
 
-                    For intLoop2 = 0 To (objXMLDOMNodeList.Attributes.Count - 1)
+                    For intAttr = 0 To (objXMLDOMCase.Attributes.Count - 1)
                         ' Attribute names must match the column names added above. An unknown
                         ' name, or an element without an id attribute, throws, and the general
                         ' Catch shows the list as empty.
-                        drTemp(objXMLDOMNodeList.Attributes.Item(intLoop2).Name) = objXMLDOMNodeList.Attributes.Item(intLoop2).Value
-                        drTemp("description") = objXMLDOMNodeList.InnerText
-                        drTemp("para") = "repref=" & Session("repref") & "&rcId=" & objXMLDOMNodeList.Attributes("id").Value
+                        drTemp(objXMLDOMCase.Attributes.Item(intAttr).Name) = objXMLDOMCase.Attributes.Item(intAttr).Value
+                        drTemp("description") = objXMLDOMCase.InnerText
+                        drTemp("para") = "repref=" & Session("repref") & "&rcId=" & objXMLDOMCase.Attributes("id").Value
                     Next
                     dtTemp.Rows.Add(drTemp)
                 Next
@@ -281,8 +281,8 @@ Public Class rptQuery
                     .HeaderStyle.BackColor = System.Drawing.Color.FromName(Application("thBgColor"))
 
                     .DataSource = New PagedDataSource With {.DataSource = dvData, .AllowPaging = True, _
-                        .PageSize = intLoop, .CurrentPageIndex = Me.ViewState("CurrentPageIndex")}
-                    .PageSize = intLoop
+                        .PageSize = intPageSize, .CurrentPageIndex = Me.ViewState("CurrentPageIndex")}
+                    .PageSize = intPageSize
                     .DataBind()
                     If .AllowSorting Then
                         publicCls.setGridHeaderText(dbGrid, txtSortField.Value)
@@ -312,9 +312,9 @@ Public Class rptQuery
             ShowButton()
 
             ' Each displayed row makes one GetOne call to look up who filed the case.
-            Dim objAgent As New ESSvr.RepCase
-            If Not objAgent.Connect(Session("ServerName"), Session("DBName")) Then
-                errWindow.errDebug(Me, objAgent.ErrNumber - vbObjectError, objAgent.ErrDescription)
+            Dim objCase As New ESSvr.RepCase
+            If Not objCase.Connect(Session("ServerName"), Session("DBName")) Then
+                errWindow.errDebug(Me, objCase.ErrNumber - vbObjectError, objCase.ErrDescription)
                 Exit Sub
             End If
 
@@ -325,8 +325,8 @@ Public Class rptQuery
                 ' they are skipped.
                 For Each rowItem In dbGrid.Controls(0).Controls 'DataGridItem
                     If Not rowItem.FindControl("lblId") Is Nothing Then
-                        If Not objAgent.GetOne(esById, CType(rowItem.FindControl("lblId"), System.Web.UI.WebControls.Label).Text) _
-                            OrElse Not (objAgent.filler = Session("userName")) Then
+                        If Not objCase.GetOne(esById, CType(rowItem.FindControl("lblId"), System.Web.UI.WebControls.Label).Text) _
+                            OrElse Not (objCase.filler = Session("userName")) Then
                             ' Cell 1 is the ButtonColumn. Emptying it removes the link for cases
                             ' the current user did not file, or whose lookup failed.
                             rowItem.Cells(1).Controls.Clear()

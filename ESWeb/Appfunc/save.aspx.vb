@@ -293,14 +293,14 @@ Public Class save
                 Next
 
                 Dim xNode As XmlNode
-                Dim Rows As DataRow
+                Dim oRow As DataRow
 
                 iFldCnt = XmlElt.ChildNodes.Count
                 For iRow = 0 To iFldCnt - 1
-                    Rows = oDt.NewRow()
+                    oRow = oDt.NewRow()
                     xNode = XmlElt.ChildNodes.Item(iRow)
-                    Rows(0) = xNode.Attributes("name").Value
-                    oDt.Rows.Add(Rows)
+                    oRow(0) = xNode.Attributes("name").Value
+                    oDt.Rows.Add(oRow)
                 Next
 
                 With GridUser
@@ -364,7 +364,7 @@ Public Class save
             oDt.Columns.Add(oDc)
         Next
 
-        Dim Rows As DataRow
+        Dim oRow As DataRow
         ' ESTables and their Fields are 1-based. Only tables with style 0 contribute rows: index
         ' flag, table name, field name and field id.
         For iTmp = 1 To iTableCnt
@@ -372,14 +372,14 @@ Public Class save
             If oTable.style = 0 Then
                 iFldCnt = oTable.Fields.Count
                 For iRow = 1 To iFldCnt
-                    Rows = oDt.NewRow()
-                    With Rows
+                    oRow = oDt.NewRow()
+                    With oRow
                         .Item(0) = oTable.Fields.Item(iRow).isIndex
                         .Item(1) = oTable.Name
                         .Item(2) = oTable.Fields.Item(iRow).FldName
                         .Item(3) = oTable.Fields.Item(iRow).fldId
                     End With
-                    oDt.Rows.Add(Rows)
+                    oDt.Rows.Add(oRow)
                 Next
             End If
         Next

@@ -20,9 +20,9 @@ Public Class fsCls
         Dim iPos As Integer
         Dim iColon As Integer
         Dim j As Integer
-        Dim ili As Integer
-        Dim Ic1 As Integer
-        Dim Ic2 As Integer
+        Dim iNewSpan As Integer
+        Dim iStart As Integer
+        Dim iSpan As Integer
         Dim aNode As XmlNode
         Dim aNodeList As XmlNodeList
         Dim bNode As XmlNode
@@ -32,41 +32,39 @@ Public Class fsCls
         Dim NewNode As XmlElement
         Dim rNodeList As XmlNodeList
         Dim rNode As XmlNode
-        Dim strAttr As String
+        Dim strStartAttr As String
         Dim sTemp As String
         Dim strCon As String
         Dim strCon1 As String
         Dim formula As String
-        Dim textRan As String
-        Dim textRan1 As String
+        Dim textStartAttr As String
+        Dim textEndAttr As String
         Dim strFormula As String
-        Dim sExpend As String
+        Dim strExpandAttr As String
         Dim isExpand As Boolean
-        Dim strAttr1, strAttr2, textRan2, rnType, strAttr3, strAttr4, strAttr5 As String
+        Dim strEndAttr, strSpanAttr, textRef, rnType, strStartPath, strSpanPath As String
         Dim MisFun As ESSvr.MiseFuncsClass
         If RCMark = "R" Then
 
-            strAttr3 = "@r1"
-            strAttr5 = "@rn"
-            strAttr4 = "@r2"
-            strAttr = "r1"
-            strAttr2 = "rn"
-            strAttr1 = "r2"
-            textRan = "rtext1"
-            textRan1 = "rtext2"
-            sExpend = "rExpand"
+            strStartPath = "@r1"
+            strSpanPath = "@rn"
+            strStartAttr = "r1"
+            strSpanAttr = "rn"
+            strEndAttr = "r2"
+            textStartAttr = "rtext1"
+            textEndAttr = "rtext2"
+            strExpandAttr = "rExpand"
             rnType = "1"
         ElseIf RCMark = "C" Then
 
-            strAttr3 = "@c1"
-            strAttr5 = "@cn"
-            strAttr4 = "@cr2"
-            strAttr = "c1"
-            strAttr2 = "cn"
-            strAttr1 = "c2"
-            textRan = "ctext1"
-            textRan1 = "ctext2"
-            sExpend = "cExpand"
+            strStartPath = "@c1"
+            strSpanPath = "@cn"
+            strStartAttr = "c1"
+            strSpanAttr = "cn"
+            strEndAttr = "c2"
+            textStartAttr = "ctext1"
+            textEndAttr = "ctext2"
+            strExpandAttr = "cExpand"
             rnType = "2"
         End If
 
@@ -78,55 +76,55 @@ Public Class fsCls
 
         ' Step 1 copies every cell of table tId that starts at N - 1, moves the copy to N and
         ' clears its text.
-        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and ../@id='" & tId & "' and " & strAttr3 & "='" & (N - 1) & "']")
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and ../@id='" & tId & "' and " & strStartPath & "='" & (N - 1) & "']")
         For Each aNode In aNodeList
             bNode = aNode.Clone
-            bNode.Attributes(strAttr).Value = CStr((CInt(bNode.Attributes(strAttr).Value) + 1))
+            bNode.Attributes(strStartAttr).Value = CStr((CInt(bNode.Attributes(strStartAttr).Value) + 1))
             bNode.SelectSingleNode("text").InnerText = ""
             NewNode.AppendChild(bNode)
 
         Next
 
         '2)修改格子所处的行与列序号和跨行/列数
-        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and (" & strAttr3 & " >= '" & N.ToString & "' or (" & strAttr3 & "+" & strAttr5 & " >= '" & (N - 1) & "' and " & strAttr5 & ">1))]")
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and (" & strStartPath & " >= '" & N.ToString & "' or (" & strStartPath & "+" & strSpanPath & " >= '" & (N - 1) & "' and " & strSpanPath & ">1))]")
         For Each aNode In aNodeList
-            Ic1 = CInt(aNode.Attributes(strAttr).Value)
-            If Not aNode.Attributes(strAttr2) Is Nothing Then
-                Ic2 = CInt(aNode.Attributes(strAttr2).Value)
+            iStart = CInt(aNode.Attributes(strStartAttr).Value)
+            If Not aNode.Attributes(strSpanAttr) Is Nothing Then
+                iSpan = CInt(aNode.Attributes(strSpanAttr).Value)
             Else
 
-                Ic2 = 1
+                iSpan = 1
             End If
 
-            If Ic1 >= N Then
-                aNode.Attributes(strAttr).Value = CStr(Ic1 + 1)
+            If iStart >= N Then
+                aNode.Attributes(strStartAttr).Value = CStr(iStart + 1)
 
             End If
             ' The span is recomputed from the old end, for example r1=3, rn=2, N=4: the start
             ' stays 3 and the span becomes 3+2+1-3 = 3. For r1=5, rn=1 the start moves to 6 and
             ' the span stays 1.
-            If (Ic1 + Ic2) >= N - 1 Then
-                ili = Ic1 + Ic2 + 1 - CInt(aNode.Attributes(strAttr).Value)
-                If ili > 1 Then
-                    If Not (aNode.Attributes(strAttr2)) Is Nothing Then
-                        aNode.Attributes(strAttr2).Value = CStr(ili)
+            If (iStart + iSpan) >= N - 1 Then
+                iNewSpan = iStart + iSpan + 1 - CInt(aNode.Attributes(strStartAttr).Value)
+                If iNewSpan > 1 Then
+                    If Not (aNode.Attributes(strSpanAttr)) Is Nothing Then
+                        aNode.Attributes(strSpanAttr).Value = CStr(iNewSpan)
                     Else
                         Attr = oBXML.CreateAttribute("tabName")
-                        Attr.Value = CStr(ili)
+                        Attr.Value = CStr(iNewSpan)
                         aNode.Attributes.Append(Attr)
                     End If
                 End If
             End If
         Next
-        aNodeList = oBRoot.SelectNodes("sheet/table[../@index='" & (Sheet + 1).ToString & "' and (" & strAttr3 & " >= '" & N.ToString & "' or (" & strAttr3 & "+" & strAttr5 & " >= '" & (N - 1) & "' and " & strAttr5 & ">=1))]")
+        aNodeList = oBRoot.SelectNodes("sheet/table[../@index='" & (Sheet + 1).ToString & "' and (" & strStartPath & " >= '" & N.ToString & "' or (" & strStartPath & "+" & strSpanPath & " >= '" & (N - 1) & "' and " & strSpanPath & ">=1))]")
         For Each aNode In aNodeList
-            Ic1 = CInt(aNode.Attributes(strAttr).Value)
-            Ic2 = CInt(aNode.Attributes(strAttr2).Value)
-            If Ic1 >= N Then
-                aNode.Attributes(strAttr).Value = CStr(Ic1 + 1)
+            iStart = CInt(aNode.Attributes(strStartAttr).Value)
+            iSpan = CInt(aNode.Attributes(strSpanAttr).Value)
+            If iStart >= N Then
+                aNode.Attributes(strStartAttr).Value = CStr(iStart + 1)
             End If
-            If (Ic1 + Ic2) >= N - 1 Then
-                aNode.Attributes(strAttr2).Value = CStr(Ic1 + Ic2 + 1 - CInt(aNode.Attributes(strAttr).Value))
+            If (iStart + iSpan) >= N - 1 Then
+                aNode.Attributes(strSpanAttr).Value = CStr(iStart + iSpan + 1 - CInt(aNode.Attributes(strStartAttr).Value))
 
             End If
         Next
@@ -134,9 +132,9 @@ Public Class fsCls
         '如果恰恰是一个合并单元InsRange方法会调用mnuInsRange_Click，不会再重复插入行/列
         aNodeList = oBRoot.SelectNodes("sheet[@index='" & (Sheet + 1).ToString & "']")
         For Each aNode In aNodeList
-            aNode.Attributes(strAttr2).Value = CStr(CInt(aNode.Attributes(strAttr2).Value) + 1)
+            aNode.Attributes(strSpanAttr).Value = CStr(CInt(aNode.Attributes(strSpanAttr).Value) + 1)
         Next
-        sTemp = "sheet[@index='" & (Sheet + 1).ToString & "']/table[@id='" & tId & "' and " & strAttr3 & "<='" & N.ToString & "' and (" & strAttr3 & "+" & strAttr5 & ")>='" & N.ToString & "' and @type='" & rnType & "']"
+        sTemp = "sheet[@index='" & (Sheet + 1).ToString & "']/table[@id='" & tId & "' and " & strStartPath & "<='" & N.ToString & "' and (" & strStartPath & "+" & strSpanPath & ")>='" & N.ToString & "' and @type='" & rnType & "']"
         ' Takes table tId of this sheet, of the matching type and with a range that covers N. The
         ' new cells are placed in it.
         mNode = oBRoot.SelectSingleNode(sTemp)
@@ -158,24 +156,24 @@ Public Class fsCls
             iPos = CInt(aNode.ParentNode.ParentNode.Attributes("index").Value) - 1
             strCon = "," & Mid(aNode.SelectSingleNode("formula").InnerText, 2) & ","
             ' This is the formula cell's index after the shift in step 2.
-            i = CInt(aNode.Attributes(strAttr).Value)
+            i = CInt(aNode.Attributes(strStartAttr).Value)
             rNodeList = oFRoot.SelectNodes("formula/areas/area[../../@resultSheet='" & CStr(iPos) & "' and ../../@resultCell='" & aNode.Attributes("id").Value & "' and @sheet='" & Sheet.ToString & "']")
             For Each rNode In rNodeList
                 formula = rNode.InnerText
-                j = CInt(rNode.Attributes(strAttr).Value)
-                textRan2 = rNode.Attributes(textRan).Value
-                isExpand = (CDbl(rNode.Attributes(sExpend).Value) = 1)
+                j = CInt(rNode.Attributes(strStartAttr).Value)
+                textRef = rNode.Attributes(textStartAttr).Value
+                isExpand = (CDbl(rNode.Attributes(strExpandAttr).Value) = 1)
                 strCon1 = formula
 
                 If j >= N Then
                     j = j + 1
                 End If
 
-                If textRan2 = RCMark Then
+                If textRef = RCMark Then
                     strFormula = RCMark
-                ElseIf Mid(textRan2, 2, 1) = "[" Then
+                ElseIf Mid(textRef, 2, 1) = "[" Then
                     If i = N Then
-                        strFormula = textRan2
+                        strFormula = textRef
                     Else
 
                         ' A relative reference becomes the new offset, for example cell 7 with
@@ -191,28 +189,28 @@ Public Class fsCls
 
 
                 ' The start reference is the first occurrence in the area's text.
-                If strFormula <> textRan2 Then
+                If strFormula <> textRef Then
 
-                    strCon1 = Replace(formula, textRan2, strFormula, 1, 1)
+                    strCon1 = Replace(formula, textRef, strFormula, 1, 1)
                 End If
 
 
-                j = CInt(rNode.Attributes(strAttr1).Value)
-                textRan2 = rNode.Attributes(textRan1).Value
+                j = CInt(rNode.Attributes(strEndAttr).Value)
+                textRef = rNode.Attributes(textEndAttr).Value
 
                 ' Empty end text means the area is a single reference with no range end.
-                If textRan2 <> "" Then
+                If textRef <> "" Then
                     ' With expand set, a range ending exactly at N - 1 also grows over the new row
                     ' or column.
                     If j >= N Or ((isExpand) And (j = N - 1)) Then
                         j = j + 1
                     End If
 
-                    If textRan2 = RCMark Then
+                    If textRef = RCMark Then
                         strFormula = RCMark
-                    ElseIf Mid(textRan2, 2, 1) = "[" Then
+                    ElseIf Mid(textRef, 2, 1) = "[" Then
                         If i = N Then
-                            strFormula = textRan2
+                            strFormula = textRef
                         Else
                             strFormula = CStr(IIf((j - i) = 0, RCMark, RCMark + "[" + (j - i).ToString + "]"))
                         End If
@@ -223,9 +221,9 @@ Public Class fsCls
 
                     ' The end reference is replaced after the ":", so a start already moved onto
                     ' the old end text is left alone.
-                    If strFormula <> textRan2 Then
+                    If strFormula <> textRef Then
                         iColon = InStr(strCon1, ":")
-                        strCon1 = Left(strCon1, iColon) & Replace(strCon1, textRan2, strFormula, iColon + 1, 1)
+                        strCon1 = Left(strCon1, iColon) & Replace(strCon1, textRef, strFormula, iColon + 1, 1)
                     End If
 
                 End If
@@ -247,7 +245,7 @@ Public Class fsCls
         Next
 
         '5)对应的param改名加后缀A
-        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and " & strAttr3 & " = '" & N.ToString & "']")
+        aNodeList = oBRoot.SelectNodes("sheet/table/cell[../../@index='" & (Sheet + 1).ToString & "' and " & strStartPath & " = '" & N.ToString & "']")
         For Each aNode In aNodeList
             Attr1 = aNode.Attributes("id")
             Attr1.Value = Attr1.Value & "A"

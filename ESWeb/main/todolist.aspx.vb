@@ -191,7 +191,7 @@ Public Class todolist
         Dim objxn, objListRow As XmlNode
         Dim objeTree As XmlElement
         Dim objRowData As DataRow
-        Dim i, j, intLen, intCol As Integer
+        Dim i, intPageSize, intLen, intCol As Integer
 
         Try
             Dim dtGridData As New DataTable      'define the DataTable Object which load the data for DataGrid
@@ -213,24 +213,24 @@ Public Class todolist
             '#########
             '***分页:初始
             i = 0
-            j = Application("pageSize")
+            intPageSize = Application("pageSize")
             lblRecordNum.Text = objeTree.ChildNodes.Count
             ' Round up, but never below one page. For example, 23 records with a page size of 10
             ' give 3 pages, and 0 records give 1 page.
-            ViewState("PageCount") = System.Math.Max(1, System.Math.Ceiling((lblRecordNum.Text) / j))
+            ViewState("PageCount") = System.Math.Max(1, System.Math.Ceiling((lblRecordNum.Text) / intPageSize))
             If (ViewState("CurrentPageIndex") + 1) > ViewState("PageCount") Then
                 ' The list can shrink between requests. For example, index 3 with only 3 pages
                 ' left becomes index 2.
                 ViewState("CurrentPageIndex") = ViewState("PageCount") - 1      'if the data deleted,make sure no page error
             End If
 
-            For i = 0 To j - 1
+            For i = 0 To intPageSize - 1
                 ' This stops early on the last page, when fewer than a full page of records
                 ' remain.
-                If i + (ViewState("CurrentPageIndex") * j) >= objeTree.ChildNodes.Count Then Exit For
+                If i + (ViewState("CurrentPageIndex") * intPageSize) >= objeTree.ChildNodes.Count Then Exit For
                 ' The absolute record index is i plus the page index times the page size. For
                 ' example, page index 2 with size 10 reads records 20 to 29.
-                objListRow = objeTree.ChildNodes.Item(i + (ViewState("CurrentPageIndex") * j))         'get one process row
+                objListRow = objeTree.ChildNodes.Item(i + (ViewState("CurrentPageIndex") * intPageSize))         'get one process row
                 '#######
                 'define a new row of memory to write xml data
 
@@ -262,7 +262,7 @@ Public Class todolist
                 Next
                 .HeaderStyle.BackColor = Color.FromName(Application("thBgColor"))
                 .DataSource = dvGridData
-                .PageSize = j '#####
+                .PageSize = intPageSize '#####
                 .DataBind()
                 If .AllowSorting Then
                     setGridHeaderText(dbGrid, txtSortField.Value)
